@@ -24,7 +24,7 @@ Partial Public Class IronMan
 
     Private bScriptOk As Boolean
 
-    Private jarvis_congrats_1 As SomeNativeCalls.NIBSoundPlayer
+    Private jarvis_congrats_1 As NAudioPlayer
     Private jarvisVolume As Double
 
     Private bUseCustomAnims As Boolean

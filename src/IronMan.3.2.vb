@@ -321,6 +321,32 @@ Partial Public Class IronMan
         bGrabButtonUp = Not grabPressed
     End Sub
 
+    ''' <summary>
+    ''' Throws the carried car at the aimed ped or vehicle, or along the camera when nothing is
+    ''' aimed at. The car is released on the throw animation's swing.
+    ''' </summary>
+    Private Sub liftedCarAttack()
+        Dim targetPos As Vector3
+        If Exists(liftedCarPedTargetSet) Then
+            targetPos = liftedCarPedTargetSet.Position
+        ElseIf Exists(liftedCarVehTargetSet) Then
+            targetPos = liftedCarVehTargetSet.Position
+        Else
+            targetPos = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * 100.0F
+        End If
+        securePlayAnim(Player.Character, animSetThrow, animThrowLong, 8, CType(1, AnimationFlags))
+        Wait(200)
+        Native.Function.Call("detach_car", liftedCar)
+        Native.Function.Call("set_car_collision", liftedCar, True)
+        liftedCar.ApplyForce(Vector3.Normalize(targetPos - liftedCar.Position) * 30.0F + Vector3.WorldUp)
+        liftedCar = Nothing
+        liftedCarPedTargetSet = Nothing
+        liftedCarVehTargetSet = Nothing
+        camZAttach = 0.5
+        camYAttach = -2
+        OH.hideObject(liftCar_AttachPoint, True)
+    End Sub
+
 #End Region
 
 #Region "Lift lamp posts"
@@ -363,6 +389,49 @@ Partial Public Class IronMan
         searchForObjects("bm_nytraflite8", lampPoles)
         searchForObjects("bm_nypedcross1", lampPoles)
         searchForObjects("bm_nypedcross2", lampPoles)
+    End Sub
+
+    ''' <summary>
+    ''' Swings the held pole: left, right, then at the ground, in turn through
+    ''' lampPoleAttackCounter. No new swing starts while one is playing. grabbedpoleHitObject is
+    ''' swept through the swing 2 units ahead of the ped, and what it meets is knocked away.
+    ''' </summary>
+    Private Sub grabbedPoleAttack(ByVal ped As Ped)
+        If ped.Animation.isPlaying(animSetBaseball, animBaseballHitLeft) OrElse ped.Animation.isPlaying(animSetBaseball, animBaseballHitRight) OrElse ped.Animation.isPlaying(animSetBaseball, animBaseballHitGround) Then Exit Sub
+        Dim anim As String
+        If lampPoleAttackCounter = 0 Then
+            anim = animBaseballHitLeft
+        ElseIf lampPoleAttackCounter = 1 Then
+            anim = animBaseballHitRight
+        Else
+            anim = animBaseballHitGround
+        End If
+        lampPoleAttackCounter += 1
+        If lampPoleAttackCounter > 2 Then lampPoleAttackCounter = 0
+        securePlayAnim(ped, animSetBaseball, anim, 8, CType(1, AnimationFlags))
+        Wait(250)
+
+        Dim hitPos As Vector3 = ped.Position + ped.Direction * 2.0F
+        OH.releaseObject(grabbedpoleHitObject, True, False)
+        grabbedpoleHitObject.Position = hitPos
+        grabbedpoleHitObject.Velocity = ped.Direction * 10.0F
+        For Each hitPed As Ped In World.GetPeds(hitPos, 2.0F)
+            If Exists(hitPed) AndAlso hitPed <> ped Then
+                hitPed.PreventRagdoll = False
+                hitPed.ForceRagdoll(3000, True)
+                hitPed.ApplyForce(ped.Direction * 8.0F + Vector3.WorldUp * 3.0F)
+                Native.Function.Call("damage_char", hitPed, 50, 1)
+                Native.Function.Call("play_sound_from_ped", -1, "baseballbat_uppercut", ped)
+            End If
+        Next
+        For Each hitCar As Vehicle In World.GetVehicles(hitPos, 3.0F)
+            If Exists(hitCar) AndAlso hitCar <> ped.CurrentVehicle AndAlso hitCar <> liftedCar Then
+                Native.Function.Call("DAMAGE_CAR", hitCar, hitPos.X, hitPos.Y, hitPos.Z, 500.0, 100.0, 0)
+                hitCar.ApplyForce(ped.Direction * 6.0F + Vector3.WorldUp)
+            End If
+        Next
+        Wait(100)
+        OH.hideObject(grabbedpoleHitObject, True)
     End Sub
 
     Private Sub searchForObjects(ByVal name As String, ByRef anList As List(Of GTA.Object))

@@ -75,13 +75,13 @@ Partial Public Class IronMan
     Private superCannonHitObject As GTA.Object
 
     'jarvis
-    Private jarvis_congrats_2 As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_congrats_3 As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_congrats_4 As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_enemy As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_warning As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_warning_2 As SomeNativeCalls.NIBSoundPlayer
-    Private jarvis_warning_3 As SomeNativeCalls.NIBSoundPlayer
+    Private jarvis_congrats_2 As NAudioPlayer
+    Private jarvis_congrats_3 As NAudioPlayer
+    Private jarvis_congrats_4 As NAudioPlayer
+    Private jarvis_enemy As NAudioPlayer
+    Private jarvis_warning As NAudioPlayer
+    Private jarvis_warning_2 As NAudioPlayer
+    Private jarvis_warning_3 As NAudioPlayer
     Private timePlayJarvisWarn As Double
     Private timePlayJarvisCongrats As Double
 
