@@ -117,7 +117,7 @@ Partial Public Class IronMan
     Dim policeStationList As List(Of TPoliceStation)
     Dim tmpPoliceStation As TPoliceStation
 
-    Private Sub addPoliceStation(ByVal id As Short, ByVal x As Double, ByVal y As Double, ByVal z As Double, ByVal heading As Double)
+    Private Sub addHospital(ByVal id As Short, ByVal x As Double, ByVal y As Double, ByVal z As Double, ByVal heading As Double)
         tmpHospital = New THospital
         tmpHospital.pos.X = x
         tmpHospital.pos.Y = y
@@ -126,7 +126,7 @@ Partial Public Class IronMan
         hospitalList.Add(tmpHospital)
     End Sub
 
-    Private Sub addHospital(ByVal id As Short, ByVal x As Double, ByVal y As Double, ByVal z As Double, ByVal heading As Double)
+    Private Sub addPoliceStation(ByVal id As Short, ByVal x As Double, ByVal y As Double, ByVal z As Double, ByVal heading As Double)
         tmpPoliceStation = New TPoliceStation
         tmpPoliceStation.pos.X = x
         tmpPoliceStation.pos.Y = y

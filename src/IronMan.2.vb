@@ -118,8 +118,8 @@ Partial Public Class IronMan
 
     ''' <summary>
     ''' Pieces are created in order helicopter, pilot, case, each only if the previous exists. With
-    ''' bCreateItens False nothing is created and only existing pieces are re-set up. True only when
-    ''' all three exist.
+    ''' bCreateItens False nothing is created and only existing pieces are re-set up; once the case
+    ''' has been dropped (status 2) it is left where it falls. True only when all three exist.
     ''' </summary>
     Private Function checkHeliDeliveryExists(Optional ByVal bCreateItens As Boolean = True) As Boolean
         If Not Exists(heliDelivery) Then
@@ -135,7 +135,7 @@ Partial Public Class IronMan
                     If Not Exists(armorCase) Then
                         If bCreateItens Then createObject(armorCase, armorCaseModel, bestCreationPos(), Vector3.Zero, False)
                     End If
-                    If Exists(armorCase) Then
+                    If Exists(armorCase) AndAlso ArmorDeliveryStatus < 2 Then
                         ' The case rides 2 units in front of the helicopter.
                         armorCase.AttachToVehicle(heliDelivery, Vector3.RelativeFront * 2.0F, Vector3.Zero)
                         heliDelivery.MakeProofTo(False, False, False, True, True)

@@ -167,8 +167,8 @@ Partial Public Class IronMan
             lasPacketNumber = XControl.PacketNumber
             If timeWaitCheckXKeys <= 0 Then
                 bDPadDown = XControl.isButtonDown(XControl.BUTTON_DPAD_DOWN, 0)
-                bDPadLeft = XControl.isButtonDown(XControl.BUTTON_DPAD_UP, 0)
-                bDPadRight = XControl.isButtonDown(XControl.BUTTON_DPAD_DOWN, 0)
+                bDPadLeft = XControl.isButtonDown(XControl.BUTTON_DPAD_LEFT, 0)
+                bDPadRight = XControl.isButtonDown(XControl.BUTTON_DPAD_RIGHT, 0)
                 If bDPadDown OrElse bDPadLeft OrElse bDPadRight Then
                     ' After any D-pad press, reads pause until 50 units of intervalFix time have
                     ' passed.

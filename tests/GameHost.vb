@@ -13,13 +13,14 @@ Public Class GameHost
     Public ReadOnly Folder As String
     Private ReadOnly output As New StringWriter
 
-    Public Sub New(Optional settings As String = Nothing)
+    ''' <summary>A new game folder, or the given one again (a fresh start of the same game).</summary>
+    Public Sub New(Optional settings As String = Nothing, Optional again As String = Nothing)
         Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While Not File.Exists(Path.Combine(dir.FullName, "game", "scripts", "IronMan.net.dll"))
             dir = dir.Parent
         End While
-        Folder = Path.Combine(Path.GetTempPath(), "ironman-" & Guid.NewGuid().ToString("N"))
-        Copy(Path.Combine(dir.FullName, "game", "scripts"), Path.Combine(Folder, "scripts"))
+        Folder = If(again, Path.Combine(Path.GetTempPath(), "ironman-" & Guid.NewGuid().ToString("N")))
+        If again Is Nothing Then Copy(Path.Combine(dir.FullName, "game", "scripts"), Path.Combine(Folder, "scripts"))
         If settings IsNot Nothing Then File.WriteAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"), settings)
         Directory.SetCurrentDirectory(Folder)
         Engine = New Engine With {.Out = output}
@@ -33,8 +34,8 @@ Public Class GameHost
     End Sub
 
     ''' <summary>Starts and lets the script's load delay pass.</summary>
-    Public Shared Function Started(Optional settings As String = Nothing) As GameHost
-        Dim h As New GameHost(settings)
+    Public Shared Function Started(Optional settings As String = Nothing, Optional again As String = Nothing) As GameHost
+        Dim h As New GameHost(settings, again)
         h.Run("tick 55")
         Return h
     End Function
@@ -53,14 +54,26 @@ Public Class GameHost
         End Get
     End Property
 
+    Public Function Native(Of T)(name As String, ParamArray args As Object()) As T
+        Return GTA.Native.Function.Call(Of T)(name, args)
+    End Function
+
+    ''' <summary>Objects of a model, and whether they hang on something.</summary>
+    Public Function ObjectsOf(model As String) As List(Of GTA.Object)
+        Return Engine.Objects.Where(Function(o) o.Model = New Model(model)).ToList()
+    End Function
+
     Public Function SettingsText() As String
         Return File.ReadAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"))
     End Function
 
-    ''' <summary>Main menu, "Armors", then the armor of that row.</summary>
-    Public Sub Equip(row As Integer)
+    Private armorRow As Integer
+
+    ''' <summary>Main menu, "Armors", then the armor of that row (the menu keeps its last row).</summary>
+    Public Function Equip(row As Integer) As String
         Run("key F9", "key Enter")
-        For i As Integer = 1 To row : Run("key Down") : Next
-        Run("key Enter", "tick")
-    End Sub
+        For i As Integer = 1 To (row - armorRow + 4) Mod 4 : Run("key Down") : Next
+        armorRow = row
+        Return Run("key Enter", "tick")
+    End Function
 End Class

@@ -163,11 +163,20 @@ Namespace ScriptHost
             For Each v In Vehicles.ToList()
                 Dim driver As Ped = v.Driver
                 If driver IsNot Nothing AndAlso driver.Task.Current = "DriveTo" AndAlso Not v.frozen Then
+                    ' Drives toward the target at up to the task's speed, speeding up and braking
+                    ' by at most 3 m/s each second.
                     Dim gap As Vector3 = driver.Task.Target - v.Position
-                    v.vel = If(gap.Length() < 2, Vector3.Zero, Vector3.Normalize(gap) * driver.Task.Speed)
+                    Dim wanted As Vector3 = Vector3.Normalize(gap) * CSng(Math.Min(driver.Task.Speed, Math.Sqrt(6 * gap.Length())))
+                    Dim change As Vector3 = wanted - v.vel
+                    If change.Length() > 3 * sec Then change = Vector3.Normalize(change) * CSng(3 * sec)
+                    v.vel += change
                     If gap.Length() >= 2 Then v.Heading = Helper.DirectionToHeading(gap)
                 End If
-                Move(v, sec, driver Is Nothing AndAlso Not v.Model.isHelicopter, If(driver Is Nothing, 0.8, 0.9), dt)
+                ' A vehicle with nobody at the wheel falls, unless it is a helicopter; a driven one
+                ' slows down by itself unless it is driving somewhere.
+                Dim damping As Double = 0.8
+                If driver IsNot Nothing Then damping = If(driver.Task.Current = "DriveTo", 1, 0.9)
+                Move(v, sec, driver Is Nothing AndAlso Not v.Model.isHelicopter, damping, dt)
             Next
             For Each p In Peds.ToList()
                 If p.Vehicle Is Nothing Then Move(p, sec, False, 0.8, dt)
@@ -260,7 +269,10 @@ Namespace ScriptHost
                 Case "SET_PLAYER_CONTROL" : Player.Control = CBool(args(1))
                 Case "DAMAGE_CHAR" : If ped IsNot Nothing Then ped.Health -= CInt(args(1))
                 Case "DAMAGE_CAR" : If veh IsNot Nothing AndAlso veh.CanBeDamaged Then veh.Health -= num(4)
-                Case "SET_CAR_FORWARD_SPEED" : veh.vel = veh.Direction * num(1)
+                Case "SET_CAR_FORWARD_SPEED"
+                    ' Only the part of the velocity along the vehicle's direction is replaced.
+                    Dim d As Vector3 = veh.Direction
+                    veh.vel += d * (num(1) - (veh.vel.X * d.X + veh.vel.Y * d.Y + veh.vel.Z * d.Z))
                 Case "SET_OBJECT_INITIAL_VELOCITY" : obj.vel = New Vector3(num(1), num(2), num(3))
                 Case "SET_CAR_COLLISION", "SET_CHAR_COLLISION", "SET_OBJECT_COLLISION" : CType(args(0), Entity).Collision = CBool(args(1))
                 Case "SET_OBJECT_RECORDS_COLLISIONS" : obj.RecordsCollisions = CBool(args(1)) : obj.Collided = False
@@ -415,7 +427,11 @@ Namespace ScriptHost
                     End If
                 Case "stick"
                     For i As Integer = 0 To 3 : Sticks(i) = Integer.Parse(w(i + 1)) : Next
-                Case "mouse" : MouseMovement = New Vector2(F(w(1)), F(w(2)))
+                Case "mouse"
+                    ' While the player has control, moving the mouse up or down also tilts the game
+                    ' camera, 90 degrees per unit.
+                    MouseMovement = New Vector2(F(w(1)), F(w(2)))
+                    If Player.Control Then GameCamPitch = Math.Max(-89, Math.Min(89, GameCamPitch - MouseMovement.Y * 90))
                 Case "arrest" : ArrestedUntil = Time + 3000
                 Case "console"
                     For Each s In Scripts : Guard(Sub() s.RaiseConsole(rest)) : Next
@@ -447,9 +463,9 @@ Namespace ScriptHost
         Public Function State() As String
             Dim c As Ped = Player.Character
             Return String.Format(Globalization.CultureInfo.InvariantCulture,
-                "position: {0}{7}heading: {8:0.#}{7}health: {1}/{9}{7}model: {2}{7}vehicle: {3}{7}wanted: {4}{7}control: {10}{7}peds: {5} vehicles: {6} objects: {11} blips: {12}{7}",
+                "position: {0}{7}velocity: {13}{7}heading: {8:0.#}{7}health: {1}/{9}{7}model: {2}{7}vehicle: {3}{7}wanted: {4}{7}control: {10}{7}peds: {5} vehicles: {6} objects: {11} blips: {12}{7}",
                 c.Position, c.Health, c.Model.Name, If(c.CurrentVehicle Is Nothing, "none", c.CurrentVehicle.ToString()), Player.Wanted,
-                Peds.Count, Vehicles.Count, Environment.NewLine, c.Heading, c.MaxHealth, Player.Control, Objects.Count, Blips.Count)
+                Peds.Count, Vehicles.Count, Environment.NewLine, c.Heading, c.MaxHealth, Player.Control, Objects.Count, Blips.Count, c.Velocity)
         End Function
 #End Region
 

@@ -133,9 +133,10 @@ Namespace GTA
         Friend AttachOffset As Vector3
         Friend AttachRotation As Vector3
         Friend Mission As Boolean = True
-        Friend Proofs As Boolean() = New Boolean(4) {}
         Private meta As Metadata
 
+        ''' <summary>Proof against bullets, fire, explosions, collisions and melee, in that order.</summary>
+        Public Property Proofs As Boolean() = New Boolean(4) {}
         Public Property Model As Model
         Public Property Visible As Boolean = True
         Public Property Collision As Boolean = True

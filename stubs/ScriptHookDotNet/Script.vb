@@ -139,17 +139,22 @@ Namespace GTA
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The script reads key 1090 as the forward key (its speed drops while it is up) and key 7
+    ''' beside its own free camera key, so those two carry these values here.
+    ''' </summary>
     Public Enum GameKey
         Sprint = 1
         Jump = 2
         EnterCar = 3
         Attack = 4
-        Action = 7
+        Action = 5
+        LookBehind = 7
         Crouch = 8
         Aim = 9
         SeekCover = 10
         Reload = 11
-        MoveForward = 12
+        MoveForward = 1090
         MoveBackward = 13
         MoveLeft = 14
         MoveRight = 15
