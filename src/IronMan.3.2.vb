@@ -338,7 +338,7 @@ Partial Public Class IronMan
         Wait(200)
         Native.Function.Call("detach_car", liftedCar)
         Native.Function.Call("set_car_collision", liftedCar, True)
-        liftedCar.ApplyForce(Vector3.Normalize(targetPos - liftedCar.Position) * 30.0F + Vector3.WorldUp)
+        liftedCar.Velocity = Vector3.Normalize(targetPos - liftedCar.Position) * 30.0F + Vector3.WorldUp
         liftedCar = Nothing
         liftedCarPedTargetSet = Nothing
         liftedCarVehTargetSet = Nothing

@@ -63,6 +63,11 @@ Public Class GameHost
         Return Engine.Objects.Where(Function(o) o.Model = New Model(model)).ToList()
     End Function
 
+    ''' <summary>How the drawing record names the texture of a file of "Iron Man files".</summary>
+    Public Function TextureId(file As String) As String
+        Return "texture#" & Texture.IdOf(IO.File.ReadAllBytes(Path.Combine(Folder, "scripts", "Iron Man files", file)))
+    End Function
+
     Public Function SettingsText() As String
         Return File.ReadAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"))
     End Function

@@ -377,13 +377,6 @@ Namespace ScriptHost
             Return Peds.FirstOrDefault(Function(p) p.Handle = handle)
         End Function
 
-        Public Sub PressKey(k As Keys)
-            Dim held As Boolean = HeldKeys.Add(k)
-            For Each s In Scripts : Guard(Sub() s.RaiseKeyDown(k)) : Next
-            For Each s In Scripts : Guard(Sub() s.RaiseKeyUp(k)) : Next
-            If held Then HeldKeys.Remove(k)
-        End Sub
-
         Private Shared ReadOnly PadNames As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
             {"BUMPER_LEFT", 4}, {"TRIGGER_LEFT", 5}, {"BUMPER_RIGHT", 6}, {"TRIGGER_RIGHT", 7}, {"DPAD_UP", 8}, {"DPAD_DOWN", 9},
             {"DPAD_LEFT", 10}, {"DPAD_RIGHT", 11}, {"START", 12}, {"BACK", 13}, {"X", 14}, {"Y", 15}, {"A", 16}, {"B", 17},
@@ -407,13 +400,19 @@ Namespace ScriptHost
                 Case "frame"
                     For Each c In Draw() : Out.WriteLine(c) : Next
                 Case "key"
-                    If [Enum].TryParse(w(1), True, k) Then PressKey(k) Else Out.WriteLine("unknown key " & w(1))
+                    Execute("hold " & w(1))
+                    Execute("release " & w(1))
                 Case "hold", "release"
                     Dim down As Boolean = w(0).ToLowerInvariant() = "hold"
                     If [Enum].TryParse(w(1), True, gk) AndAlso Not IsNumeric(w(1)) Then
                         If down Then HeldGameKeys.Add(gk) Else HeldGameKeys.Remove(gk)
                     ElseIf [Enum].TryParse(w(1), True, k) Then
-                        If down Then HeldKeys.Add(k) Else HeldKeys.Remove(k)
+                        ' A key goes down once when it is held and up once when it is released.
+                        If down AndAlso HeldKeys.Add(k) Then
+                            For Each s In Scripts : Guard(Sub() s.RaiseKeyDown(k)) : Next
+                        ElseIf Not down AndAlso HeldKeys.Remove(k) Then
+                            For Each s In Scripts : Guard(Sub() s.RaiseKeyUp(k)) : Next
+                        End If
                     Else
                         Out.WriteLine("unknown key " & w(1))
                     End If
@@ -463,9 +462,10 @@ Namespace ScriptHost
         Public Function State() As String
             Dim c As Ped = Player.Character
             Return String.Format(Globalization.CultureInfo.InvariantCulture,
-                "position: {0}{7}velocity: {13}{7}heading: {8:0.#}{7}health: {1}/{9}{7}model: {2}{7}vehicle: {3}{7}wanted: {4}{7}control: {10}{7}peds: {5} vehicles: {6} objects: {11} blips: {12}{7}",
+                "position: {0}{7}velocity: {13}{7}animation: {14}{7}heading: {8:0.#}{7}health: {1}/{9}{7}model: {2}{7}vehicle: {3}{7}wanted: {4}{7}control: {10}{7}peds: {5} vehicles: {6} objects: {11} blips: {12}{7}",
                 c.Position, c.Health, c.Model.Name, If(c.CurrentVehicle Is Nothing, "none", c.CurrentVehicle.ToString()), Player.Wanted,
-                Peds.Count, Vehicles.Count, Environment.NewLine, c.Heading, c.MaxHealth, Player.Control, Objects.Count, Blips.Count, c.Velocity)
+                Peds.Count, Vehicles.Count, Environment.NewLine, c.Heading, c.MaxHealth, Player.Control, Objects.Count, Blips.Count, c.Velocity,
+                If(c.Animation.Progress() < 0, "none", c.Animation.SetName & "/" & c.Animation.Name & " at " & c.Animation.Progress().ToString("0.00", Globalization.CultureInfo.InvariantCulture)))
         End Function
 #End Region
 

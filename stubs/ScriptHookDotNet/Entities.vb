@@ -221,8 +221,14 @@ Namespace GTA
             Return Position + ScriptHost.Engine.Turn(offset, Heading)
         End Function
         Public Sub ApplyForce(force As Vector3)
-            If Not frozen Then vel += force
+            If Not frozen Then vel += force * PushScale
         End Sub
+        ''' <summary>How much a unit of force changes the velocity: vehicles are ten times harder to push.</summary>
+        Friend Overridable ReadOnly Property PushScale As Single
+            Get
+                Return 1
+            End Get
+        End Property
         Public Sub ApplyForce(force As Vector3, rotation As Vector3)
             ApplyForce(force)
         End Sub
@@ -450,6 +456,11 @@ Namespace GTA
             pos.Z = ScriptHost.Engine.GroundZ
             rot.X = 0 : rot.Y = 0
         End Sub
+        Friend Overrides ReadOnly Property PushScale As Single
+            Get
+                Return 0.1F
+            End Get
+        End Property
         Friend Overrides ReadOnly Property Radius As Single
             Get
                 Dim d As Vector3 = Model.GetDimensions()

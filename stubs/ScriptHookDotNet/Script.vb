@@ -332,6 +332,17 @@ Namespace GTA
         Public Sub New(data As Byte())
             Me.Data = data
         End Sub
+        ''' <summary>The first 8 hex digits of the MD5 of the bytes, which names the texture in the drawing record.</summary>
+        Public Shared Function IdOf(data As Byte()) As String
+            Using md5 = Security.Cryptography.MD5.Create()
+                Return BitConverter.ToString(md5.ComputeHash(data), 0, 4).Replace("-", "").ToLowerInvariant()
+            End Using
+        End Function
+        Public ReadOnly Property Id As String
+            Get
+                Return IdOf(Data)
+            End Get
+        End Property
     End Class
 
     Public Class Font
@@ -352,7 +363,7 @@ Namespace GTA
         End Function
         Private Shared Function T(tex As Texture) As String
             If tex Is Nothing Then Throw New ArgumentNullException("texture")
-            Return "texture(" & tex.Data.Length & " bytes)"
+            Return "texture#" & tex.Id
         End Function
         Public Sub DrawSprite(tex As Texture, x As Single, y As Single, w As Single, h As Single, rotation As Single)
             Calls.Add("sprite " & T(tex) & " " & F(x, y, w, h, rotation))

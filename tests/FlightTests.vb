@@ -1,0 +1,35 @@
+Imports GTA
+
+Public Class FlightTests
+    <Fact>
+    Public Sub HoldingJumpTakesOffTheMoveKeysSteerAndJumpAgainLands()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick")
+        Assert.Equal("faggio", host.Me1.CurrentVehicle.Model.Name)
+        host.Run("hold MoveLeft", "tick 20", "release MoveLeft")
+        Assert.True(host.Me1.Position.X < -1)
+        host.Run("hold MoveForward", "tick 50", "release MoveForward")
+        Assert.True(host.Me1.Position.Y > 10)
+        host.Run("hold Jump", "tick 14", "release Jump")
+        Assert.Null(host.Me1.CurrentVehicle)
+        For i As Integer = 1 To 100
+            If host.Me1.Position.Z < 1.5 Then Exit For
+            host.Run("tick")
+        Next
+        host.Run("tick 5")
+        Assert.True(host.Me1.Position.Z < 1.5)
+        Assert.True(host.Me1.Velocity.Length() < 0.1)
+    End Sub
+
+    <Fact>
+    Public Sub WaterEndsTheFlight()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick")
+        host.Me1.CurrentVehicle.Position = New Vector3(0, 0, -2)
+        host.Run("tick")
+        Assert.Null(host.Me1.CurrentVehicle)
+        Assert.True(host.Me1.isRagdoll)
+    End Sub
+End Class
