@@ -406,6 +406,9 @@ Namespace ScriptHost
                     Dim down As Boolean = w(0).ToLowerInvariant() = "hold"
                     If [Enum].TryParse(w(1), True, gk) AndAlso Not IsNumeric(w(1)) Then
                         If down Then HeldGameKeys.Add(gk) Else HeldGameKeys.Remove(gk)
+                        ' Attack and aim sit on the mouse buttons, which go down and up as keys too.
+                        If gk = GameKey.Attack Then Execute(w(0) & " LButton")
+                        If gk = GameKey.Aim Then Execute(w(0) & " RButton")
                     ElseIf [Enum].TryParse(w(1), True, k) Then
                         ' A key goes down once when it is held and up once when it is released.
                         If down AndAlso HeldKeys.Add(k) Then
