@@ -58,6 +58,7 @@ Namespace ScriptHost
         Public Sub New()
             Current = Me
             Player.MaxHealth = 200
+            Player.Character.Position = New Vector3(0, 0, GroundZ + 1)
             Add(Player.Character)
         End Sub
 
@@ -193,14 +194,16 @@ Namespace ScriptHost
             Dim from As Vector3 = e.pos
             Dim target As Vector3 = e.pos + e.vel * CSng(sec)
             Dim landed As Boolean = False
-            If from.Z >= GroundZ AndAlso target.Z < GroundZ Then
-                target.Z = GroundZ : e.vel.Z = 0 : landed = True
+            ' A ped's position is its middle, which stands one unit above the ground.
+            Dim floor As Single = If(TypeOf e Is Ped, GroundZ + 1, GroundZ)
+            If from.Z >= floor AndAlso target.Z < floor Then
+                target.Z = floor : e.vel.Z = 0 : landed = True
             End If
             e.pos = target
             Dim f As Single = CSng(Math.Pow(damping, dt / 40))
             If Not falls Then
                 e.vel *= f
-            ElseIf target.Z <= GroundZ + 0.01 AndAlso target.Z >= GroundZ Then
+            ElseIf target.Z <= floor + 0.01 AndAlso target.Z >= floor Then
                 e.vel.X *= f : e.vel.Y *= f
             End If
             Dim o As GTA.Object = TryCast(e, GTA.Object)

@@ -363,7 +363,7 @@ Namespace GTA
             If Vehicle Is Nothing Then Exit Sub
             Dim v As Vehicle = Vehicle
             Position = v.GetOffsetPosition(New Vector3(-v.Model.GetDimensions().X / 2 - 0.6F, 0, 0))
-            pos.Z = Math.Max(ScriptHost.Engine.GroundZ, v.Position.Z)
+            pos.Z = Math.Max(ScriptHost.Engine.GroundZ + 1, v.Position.Z)
             vel = Vector3.Zero
         End Sub
         Public Property isRagdoll As Boolean
@@ -390,6 +390,11 @@ Namespace GTA
         Public Function isTouching(e As Entity) As Boolean
             Return ScriptHost.Engine.Touching(Me, e)
         End Function
+        Friend Overrides ReadOnly Property Radius As Single
+            Get
+                Return 0.6F
+            End Get
+        End Property
         Public Function GetBonePosition(b As Bone) As Vector3
             If b = Bone.Head Then Return Position + New Vector3(0, 0, 0.6F)
             Return Position + New Vector3(0, 0, 0.3F)

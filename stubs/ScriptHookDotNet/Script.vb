@@ -310,8 +310,9 @@ Namespace GTA
         Public Shared Function GetGroundPosition(position As Vector3, type As GroundType) As Vector3
             Return position.ToGround()
         End Function
+        ''' <summary>Where a ped would stand there: its middle, one unit above the ground.</summary>
         Public Shared Function GetNextPositionOnPavement(position As Vector3) As Vector3
-            Return position.ToGround()
+            Return position.ToGround() + Vector3.WorldUp
         End Function
         Public Shared Function GetNextPositionOnStreet(position As Vector3) As Vector3
             Return position.ToGround()
