@@ -180,7 +180,7 @@ Namespace ScriptHost
                 Move(v, sec, driver Is Nothing AndAlso Not v.Model.isHelicopter, damping, dt)
             Next
             For Each p In Peds.ToList()
-                If p.Vehicle Is Nothing Then Move(p, sec, False, 0.8, dt)
+                If p.Vehicle Is Nothing Then Move(p, sec, False, 0.95, dt)
             Next
             For Each o In Objects.ToList()
                 Move(o, sec, True, 0.8, dt)
