@@ -58,7 +58,7 @@ Partial Public Class IronMan
 
         ' The tower stands around x 0 to 50, y 45 to 75: the lobby and the garage at z 222, the armor
         ' floor at z 232, the street doors at ground level.
-        towerEntrance = settingsGetVector("towerEntrance", New Vector3(60, 40, 0))
+        towerEntrance = settingsGetVector("towerEntrance", New Vector3(60, 40, 1))
         towerExit = settingsGetVector("towerExit", New Vector3(24, 56, 222))
         towerGoToNextFloor = settingsGetVector("towerGoToNextFloor", New Vector3(30, 62, 222))
         towerGoToArmorFloor = settingsGetVector("towerGoToArmorFloor", New Vector3(14, 66, 232))
@@ -70,8 +70,8 @@ Partial Public Class IronMan
         towerGarage_Initial_pos = settingsGetVector("towerGarage_Initial_pos", New Vector3(42, 56, 222))
         towerGarage_Initial_heading = CDbl(settingsGetString("towerGarage_Initial_heading", "tower", "180"))
         towerGarage_exit = settingsGetVector("towerGarage_exit", New Vector3(44, 50, 222))
-        towerGarage_entrance = settingsGetVector("towerGarage_entrance", New Vector3(70, 56, 0))
-        towerGarage_car_exit_pos = settingsGetVector("towerGarage_car_exit_pos", New Vector3(78, 56, 0))
+        towerGarage_entrance = settingsGetVector("towerGarage_entrance", New Vector3(70, 56, 1))
+        towerGarage_car_exit_pos = settingsGetVector("towerGarage_car_exit_pos", New Vector3(78, 56, 0.5))
         towerGarage_car_exit_heading = CDbl(settingsGetString("towerGarage_car_exit_heading", "tower", "270"))
         towerDoorGotoNextFloor_pos = settingsGetVector("towerDoorGotoNextFloor_pos", New Vector3(30, 63.5, 222))
         towerDoorGotoNextFloor_heading = CDbl(settingsGetString("towerDoorGotoNextFloor_heading", "tower", "0"))

@@ -135,12 +135,13 @@ Namespace ScriptHost
 #End Region
 
 #Region "time"
-        ''' <summary>Runs the game for the given time in frames, without ticking the scripts.</summary>
+        ''' <summary>Runs the game for the given time in frames, drawn but without ticking the scripts.</summary>
         Public Sub Advance(ms As Double)
             Dim frame As Double = 1000 / FPS
             While ms > 0
                 Dim dt As Double = Math.Min(frame, ms)
                 Stepping(dt)
+                ShowFrame()
                 ms -= dt
             End While
         End Sub
@@ -173,11 +174,11 @@ Namespace ScriptHost
                     v.vel += change
                     If gap.Length() >= 2 Then v.Heading = Helper.DirectionToHeading(gap)
                 End If
-                ' A vehicle with nobody at the wheel falls, unless it is a helicopter; a driven one
-                ' slows down by itself unless it is driving somewhere.
+                ' Vehicles stay at the height they are put at; they slow down by themselves unless
+                ' they are driving somewhere.
                 Dim damping As Double = 0.8
                 If driver IsNot Nothing Then damping = If(driver.Task.Current = "DriveTo", 1, 0.9)
-                Move(v, sec, driver Is Nothing AndAlso Not v.Model.isHelicopter, damping, dt)
+                Move(v, sec, False, damping, dt)
             Next
             For Each p In Peds.ToList()
                 If p.Vehicle Is Nothing Then Move(p, sec, False, 0.95, dt)
@@ -351,7 +352,7 @@ Namespace ScriptHost
 
         ''' <summary>One frame: the game moves on, scripts whose interval is due tick, then they draw. New texts are printed.</summary>
         Public Sub RunTick()
-            Advance(1000 / FPS)
+            Stepping(1000 / FPS)
             For Each s In Scripts
                 If Time >= s.NextTick Then
                     s.NextTick = Time + s.Interval
@@ -359,6 +360,10 @@ Namespace ScriptHost
                 End If
             Next
             MouseMovement = New Vector2(0, 0)
+            ShowFrame()
+        End Sub
+
+        Private Sub ShowFrame()
             Dim texts As New HashSet(Of String)
             For Each c In Draw().Where(Function(x) x.StartsWith("text "))
                 Dim t As String = c.Substring(c.IndexOf(" "c, c.IndexOf("#"c)) + 1)
@@ -379,6 +384,14 @@ Namespace ScriptHost
         Public Function FindPed(handle As Integer) As Ped
             Return Peds.FirstOrDefault(Function(p) p.Handle = handle)
         End Function
+
+        ''' <summary>As the game does on the enter key: out of the vehicle, or into the driver's seat of the nearest one within 4 units.</summary>
+        Private Sub EnterOrLeaveVehicle()
+            Dim c As Ped = Player.Character
+            If c.Vehicle IsNot Nothing Then c.LeaveVehicle() : Exit Sub
+            Dim v As Vehicle = Vehicles.Where(Function(x) x.Visible AndAlso x.Position.DistanceTo(c.Position) < 4).OrderBy(Function(x) x.Position.DistanceTo(c.Position)).FirstOrDefault()
+            If v IsNot Nothing Then c.WarpIntoVehicle(v, VehicleSeat.Driver)
+        End Sub
 
         Private Shared ReadOnly PadNames As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
             {"BUMPER_LEFT", 4}, {"TRIGGER_LEFT", 5}, {"BUMPER_RIGHT", 6}, {"TRIGGER_RIGHT", 7}, {"DPAD_UP", 8}, {"DPAD_DOWN", 9},
@@ -409,6 +422,7 @@ Namespace ScriptHost
                     Dim down As Boolean = w(0).ToLowerInvariant() = "hold"
                     If [Enum].TryParse(w(1), True, gk) AndAlso Not IsNumeric(w(1)) Then
                         If down Then HeldGameKeys.Add(gk) Else HeldGameKeys.Remove(gk)
+                        If down AndAlso gk = GameKey.EnterCar Then EnterOrLeaveVehicle()
                         ' Attack and aim sit on the mouse buttons, which go down and up as keys too.
                         If gk = GameKey.Attack Then Execute(w(0) & " LButton")
                         If gk = GameKey.Aim Then Execute(w(0) & " RButton")

@@ -183,12 +183,23 @@ Namespace GTA
         Right_Hand = 1232
     End Enum
 
-    Public Enum ColorIndex
-        Black = 0
-        BlackPoly = 1
-        White = 133
-        SilverStonePoly = 8
-    End Enum
+    ''' <summary>A car colour by its index in the game's palette; as text it is that index.</summary>
+    Public Structure ColorIndex
+        Public ReadOnly Index As Integer
+        Public Sub New(index As Integer)
+            Me.Index = index
+        End Sub
+        Public Shared ReadOnly Black As New ColorIndex(0)
+        Public Shared ReadOnly BlackPoly As New ColorIndex(1)
+        Public Shared ReadOnly SilverStonePoly As New ColorIndex(8)
+        Public Shared ReadOnly White As New ColorIndex(133)
+        Public Shared Widening Operator CType(index As Integer) As ColorIndex
+            Return New ColorIndex(index)
+        End Operator
+        Public Overrides Function ToString() As String
+            Return Index.ToString()
+        End Function
+    End Structure
 
     Public Enum TextAlignment
         Left = 0
