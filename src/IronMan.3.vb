@@ -33,7 +33,7 @@ Partial Public Class IronMan
             ' Drops above 10 hurt the player at five per unit: a drop of 12 gives 60.
             If mydiff > 10 Then
                 mydamage = Math.Abs(Math.Round(mydiff)) * 5
-                Native.Function.Call("damage_char", mydamage)
+                Native.Function.Call("damage_char", Player.Character, mydamage, 1)
             End If
 
             Dim CarsInProximity As New List(Of GTA.Vehicle)

@@ -2,15 +2,16 @@ Imports GTA
 
 Public Class FlightTests
     <Fact>
-    Public Sub HoldingJumpTakesOffTheMoveKeysSteerAndJumpAgainLands()
+    Public Sub HoldingJumpTakesOffTheMoveKeysSteerAndJumpAgainLandsWithFallDamage()
         Dim host = GameHost.Started()
         host.Equip(2)
         host.Run("hold Jump", "tick 14", "release Jump", "tick")
         Assert.Equal("faggio", host.Me1.CurrentVehicle.Model.Name)
         host.Run("hold MoveLeft", "tick 20", "release MoveLeft")
         Assert.True(host.Me1.Position.X < -1)
-        host.Run("hold MoveForward", "tick 50", "release MoveForward")
+        host.Run("hold Sprint", "tick 60", "release Sprint", "hold MoveForward", "tick 20", "release MoveForward")
         Assert.True(host.Me1.Position.Y > 10)
+        Assert.True(host.Me1.Position.Z > 20)
         host.Run("hold Jump", "tick 14", "release Jump")
         Assert.Null(host.Me1.CurrentVehicle)
         For i As Integer = 1 To 100
@@ -19,7 +20,7 @@ Public Class FlightTests
         Next
         host.Run("tick 5")
         Assert.True(host.Me1.Position.Z < 1.5)
-        Assert.True(host.Me1.Velocity.Length() < 0.1)
+        Assert.Contains(host.Engine.NativeLog, Function(l) l.StartsWith("DAMAGE_CHAR(" & host.Me1.ToString()))
     End Sub
 
     <Fact>

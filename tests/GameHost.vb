@@ -14,7 +14,7 @@ Public Class GameHost
     Private ReadOnly output As New StringWriter
 
     ''' <summary>A new game folder, or the given one again (a fresh start of the same game).</summary>
-    Public Sub New(Optional settings As String = Nothing, Optional again As String = Nothing)
+    Public Sub New(Optional settings As String = Nothing, Optional again As String = Nothing, Optional missing As String = Nothing)
         Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While Not File.Exists(Path.Combine(dir.FullName, "game", "scripts", "IronMan.net.dll"))
             dir = dir.Parent
@@ -22,6 +22,7 @@ Public Class GameHost
         Folder = If(again, Path.Combine(Path.GetTempPath(), "ironman-" & Guid.NewGuid().ToString("N")))
         If again Is Nothing Then Copy(Path.Combine(dir.FullName, "game", "scripts"), Path.Combine(Folder, "scripts"))
         If settings IsNot Nothing Then File.WriteAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"), settings)
+        If missing IsNot Nothing Then File.Delete(Path.Combine(Folder, "scripts", "Iron Man files", missing))
         Directory.SetCurrentDirectory(Folder)
         Engine = New Engine With {.Out = output}
         Engine.LoadScripts("scripts")
@@ -34,8 +35,8 @@ Public Class GameHost
     End Sub
 
     ''' <summary>Starts and lets the script's load delay pass.</summary>
-    Public Shared Function Started(Optional settings As String = Nothing, Optional again As String = Nothing) As GameHost
-        Dim h As New GameHost(settings, again)
+    Public Shared Function Started(Optional settings As String = Nothing, Optional again As String = Nothing, Optional missing As String = Nothing) As GameHost
+        Dim h As New GameHost(settings, again, missing)
         h.Run("tick 55")
         Return h
     End Function

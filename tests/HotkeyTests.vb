@@ -51,6 +51,7 @@ Public Class HotkeyTests
         Assert.Equal("HUD 1\Bullets.png", WeaponShown(host))
         host.Run("hold Q", "mouse 1 0", "tick")
         Assert.False(host.Engine.Player.CanControlCharacter)
+        Assert.Contains(host.TextureId("HUD 1\wselect.png"), host.Run("frame"))
         Assert.Equal("HUD 1\darts.png", WeaponShown(host))
         host.Run("release Q")
         Assert.True(host.Engine.Player.CanControlCharacter)
