@@ -69,6 +69,12 @@ Public Class GameHost
         Return "texture#" & Texture.IdOf(IO.File.ReadAllBytes(Path.Combine(Folder, "scripts", "Iron Man files", file)))
     End Function
 
+    ''' <summary>The weapon the HUD shows: the name of the HUD 1 texture drawn at the weapon spot.</summary>
+    Public Function WeaponShown() As String
+        Dim frame As String = Run("frame")
+        Return {"Bullets", "darts", "rockets", "rep_hand", "rep_chest"}.Single(Function(f) frame.Contains(TextureId("HUD 1\" & f & ".png") & " 44.57 573.94"))
+    End Function
+
     Public Function SettingsText() As String
         Return File.ReadAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"))
     End Function

@@ -19,21 +19,16 @@ Public Class GamepadTests
         Assert.Equal(New GTA.Vector3(42, 56, 222), host.Me1.Position)
     End Sub
 
-    Private Shared Function WeaponShown(host As GameHost) As String
-        Dim frame As String = host.Run("frame")
-        Return {"Bullets", "darts", "rockets", "rep_hand", "rep_chest"}.Single(Function(f) frame.Contains(host.TextureId("HUD 1\" & f & ".png") & " 44.57 573.94"))
-    End Function
-
     <Fact>
     Public Sub DPadLeftAndRightStepTheWeaponOnce()
         Dim host = GameHost.Started()
         host.Equip(2)
         host.Run("pad on", "pad DPAD_RIGHT on", "tick", "pad DPAD_RIGHT off", "tick 6")
-        Assert.Equal("darts", WeaponShown(host))
+        Assert.Equal("darts", host.WeaponShown())
         host.Run("pad DPAD_LEFT on", "tick", "pad DPAD_LEFT off", "tick 6")
-        Assert.Equal("Bullets", WeaponShown(host))
+        Assert.Equal("Bullets", host.WeaponShown())
         host.Run("pad DPAD_LEFT on", "tick", "pad DPAD_LEFT off", "tick 6")
-        Assert.Equal("rep_chest", WeaponShown(host))
+        Assert.Equal("rep_chest", host.WeaponShown())
     End Sub
 
     <Fact>

@@ -33,26 +33,20 @@ Public Class HotkeyTests
         Assert.True(host.Me1.Visible)
     End Sub
 
-    Private Shared Function WeaponShown(host As GameHost) As String
-        Dim frame As String = host.Run("frame")
-        Return {"HUD 1\Bullets.png", "HUD 1\darts.png", "HUD 1\rockets.png", "HUD 1\rep_hand.png", "HUD 1\rep_chest.png"}.
-            Single(Function(f) frame.Contains(host.TextureId(f) & " 44.57 573.94"))
-    End Function
-
     <Fact>
     Public Sub WeaponKeysSwitchGunAndTheSelectorSetTheWeapon()
         Dim host = GameHost.Started()
         host.Equip(2)
         host.Run("key D2", "tick")
-        Assert.Equal("HUD 1\darts.png", WeaponShown(host))
+        Assert.Equal("darts", host.WeaponShown())
         host.Run("key X", "tick")
-        Assert.Equal("HUD 1\rockets.png", WeaponShown(host))
+        Assert.Equal("rockets", host.WeaponShown())
         host.Run("key D5", "key X", "tick")
-        Assert.Equal("HUD 1\Bullets.png", WeaponShown(host))
+        Assert.Equal("Bullets", host.WeaponShown())
         host.Run("hold Q", "mouse 1 0", "tick")
         Assert.False(host.Engine.Player.CanControlCharacter)
         Assert.Contains(host.TextureId("HUD 1\wselect.png"), host.Run("frame"))
-        Assert.Equal("HUD 1\darts.png", WeaponShown(host))
+        Assert.Equal("darts", host.WeaponShown())
         host.Run("release Q")
         Assert.True(host.Engine.Player.CanControlCharacter)
     End Sub

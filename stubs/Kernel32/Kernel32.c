@@ -38,8 +38,8 @@ static char *trim(char *s) {
     return s;
 }
 
-/* Walks the lines of text. For each one it tells whether it is a section header of the wanted
- * section, and the key of a key=value line; *line_start and *line_end bound the raw line. */
+/* One line of the file: start and end bound the raw line; in_section is -1 on a section header,
+ * else whether the line lies in the wanted section; key and value are set on a key=value line. */
 typedef struct { const char *start, *end; int in_section; char key[256]; const char *value; } line_t;
 
 static int next_line(const char **pos, const char *section, int *in_section, line_t *l) {

@@ -297,7 +297,7 @@ Namespace ScriptHost
                         ped.Animation.Speed = num(3)
                         ped.Animation.Started = Time - t * PedAnimation.Duration / ped.Animation.Speed
                     End If
-                Case "ATTACH_CAM_TO_PED" : CType(args(0), Camera).AttachedPed = ped1(args(1))
+                Case "ATTACH_CAM_TO_PED" : CType(args(0), Camera).AttachedPed = TryCast(args(1), Ped)
                 Case "UNATTACH_CAM" : CType(args(0), Camera).AttachedPed = Nothing
                 Case "SET_CAM_ATTACH_OFFSET" : CType(args(0), Camera).AttachOffset = New Vector3(num(1), num(2), num(3))
                 Case "SET_CAM_POS" : CType(args(0), Camera).pos = New Vector3(num(1), num(2), num(3))
@@ -306,10 +306,6 @@ Namespace ScriptHost
                 Case "PRINT_STRING_WITH_LITERAL_STRING_NOW" : Out.WriteLine("print: " & CStr(args(1)))
             End Select
             Return Nothing
-        End Function
-
-        Private Shared Function ped1(a As Object) As Ped
-            Return TryCast(a, Ped)
         End Function
 
         Private Shared Function ModelOf(a As Object) As Model
@@ -379,10 +375,6 @@ Namespace ScriptHost
                 Guard(Sub() s.RaiseDrawing(g))
             Next
             Return g.Calls
-        End Function
-
-        Public Function FindPed(handle As Integer) As Ped
-            Return Peds.FirstOrDefault(Function(p) p.Handle = handle)
         End Function
 
         ''' <summary>As the game does on the enter key: out of the vehicle, or into the driver's seat of the nearest one within 4 units.</summary>

@@ -235,7 +235,7 @@ Namespace GTA
         Public Sub ApplyForceRelative(force As Vector3)
             ApplyForce(ScriptHost.Engine.Turn(force, Heading))
         End Sub
-        Public Overridable Sub Detach()
+        Public Sub Detach()
             If AttachedTo IsNot Nothing Then
                 pos = Position
                 rot = Rotation
@@ -403,9 +403,6 @@ Namespace GTA
             Mission = True
         End Sub
         Public Sub CancelAmbientSpeech()
-        End Sub
-        Public Overrides Sub Detach()
-            MyBase.Detach()
         End Sub
     End Class
 
