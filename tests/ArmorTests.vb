@@ -23,8 +23,7 @@ Public Class ArmorTests
     End Sub
 
     Private Shared Function OptionsMenu(host As GameHost) As String
-        host.Run("key F9")
-        For i As Integer = 1 To 8 : host.Run("key Down") : Next
+        host.MenuRow(8)
         Return host.Run("key Enter", "frame")
     End Function
 

@@ -79,6 +79,12 @@ Public Class GameHost
         Return File.ReadAllText(Path.Combine(Folder, "scripts", "IronMan.net.ini"))
     End Function
 
+    ''' <summary>Opens the main menu and steps down to the given row.</summary>
+    Public Sub MenuRow(row As Integer)
+        Run("key F9")
+        For i As Integer = 1 To row : Run("key Down") : Next
+    End Sub
+
     Private armorRow As Integer
 
     ''' <summary>Main menu, "Armors", then the armor of that row (the menu keeps its last row).</summary>

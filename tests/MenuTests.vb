@@ -52,8 +52,7 @@ Public Class MenuTests
     <Fact>
     Public Sub TheArmorConfigNeedsAnArmorOn()
         Dim host = GameHost.Started()
-        host.Run("key F9")
-        For i As Integer = 1 To 8 : host.Run("key Down") : Next
+        host.MenuRow(8)
         Assert.Contains("You need to equip an armor first", host.Run("key Enter", "tick"))
     End Sub
 End Class

@@ -161,7 +161,7 @@ Namespace ScriptHost
                 If deadSince < 0 Then deadSince = Time
                 If Time - deadSince > 4000 Then me1.Health = me1.MaxHealth : me1.isRagdoll = False : deadSince = -1
             End If
-            If Player.PendingWanted >= 0 Then Player.Wanted = Math.Min(Player.PendingWanted, Player.MaxWanted) : Player.PendingWanted = -1
+            Player.ApplyWanted()
             For Each v In Vehicles.ToList()
                 Dim driver As Ped = v.Driver
                 If driver IsNot Nothing AndAlso driver.Task.Current = "DriveTo" AndAlso Not v.frozen Then
@@ -267,8 +267,7 @@ Namespace ScriptHost
                     Return Peds.Any(Function(p) p.isAlive AndAlso p.Position.DistanceTo(c) <= num(4) AndAlso (p.Hostile OrElse (p.PedType = PedType.Cop AndAlso Player.Wanted > 0)))
                 Case "STORE_WANTED_LEVEL" : CType(args(1), Pointer).SetValue(Player.Wanted)
                 Case "ALTER_WANTED_LEVEL" : Player.PendingWanted = CInt(args(1))
-                Case "APPLY_WANTED_LEVEL_CHANGE_NOW"
-                    If Player.PendingWanted >= 0 Then Player.Wanted = Math.Min(Player.PendingWanted, Player.MaxWanted) : Player.PendingWanted = -1
+                Case "APPLY_WANTED_LEVEL_CHANGE_NOW" : Player.ApplyWanted()
                 Case "SET_MAX_WANTED_LEVEL" : Player.MaxWanted = CInt(args(0))
                 Case "SET_PLAYER_CONTROL" : Player.Control = CBool(args(1))
                 Case "DAMAGE_CHAR" : If ped IsNot Nothing Then ped.Health -= CInt(args(1))

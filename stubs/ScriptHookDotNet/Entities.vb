@@ -494,6 +494,13 @@ Namespace GTA
         Friend PendingWanted As Integer = -1
         Friend MaxWanted As Integer = 6
 
+        ''' <summary>A wanted level altered by a native takes effect here, within the maximum.</summary>
+        Friend Sub ApplyWanted()
+            If PendingWanted < 0 Then Exit Sub
+            Wanted = Math.Min(PendingWanted, MaxWanted)
+            PendingWanted = -1
+        End Sub
+
         Public ReadOnly Property Character As Ped
             Get
                 Return ped

@@ -23,11 +23,9 @@ Namespace GTA
     Public Class ConsoleEventArgs
         Inherits EventArgs
         Public ReadOnly Property Command As String
-        Public ReadOnly Property Parameter As String()
         Public Sub New(line As String)
             Dim words As String() = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             Command = If(words.Length > 0, words(0), "")
-            Parameter = words.Skip(1).ToArray()
         End Sub
     End Class
 
@@ -341,8 +339,10 @@ Namespace GTA
 
     Public Class Texture
         Public ReadOnly Property Data As Byte()
+        Public ReadOnly Property Id As String
         Public Sub New(data As Byte())
             Me.Data = data
+            Id = IdOf(data)
         End Sub
         ''' <summary>The first 8 hex digits of the MD5 of the bytes, which names the texture in the drawing record.</summary>
         Public Shared Function IdOf(data As Byte()) As String
@@ -350,11 +350,6 @@ Namespace GTA
                 Return BitConverter.ToString(md5.ComputeHash(data), 0, 4).Replace("-", "").ToLowerInvariant()
             End Using
         End Function
-        Public ReadOnly Property Id As String
-            Get
-                Return IdOf(Data)
-            End Get
-        End Property
     End Class
 
     Public Class Font
