@@ -605,6 +605,7 @@ Partial Public Class IronMan
                     End If
                     Settings.SetValue("jarvisVolume", "general", jarvisVolume.ToString)
                     Settings.Save()
+                    setJarvisVolume()
                     jarvis_congrats_1.play(True)
                 ElseIf menuIndex = 8 Then
                     bShowArmorOptionsMenu = True

@@ -182,6 +182,7 @@ Partial Public Class IronMan
         jarvis_warning = loadJarvis("warning")
         jarvis_warning_2 = loadJarvis("warning_2")
         jarvis_warning_3 = loadJarvis("warning_3")
+        setJarvisVolume()
 
         animSetFlight_Old = New AnimationSet("parachute")
         animSetFlight_New = New AnimationSet("im_flight")
@@ -258,10 +259,18 @@ Partial Public Class IronMan
     End Function
 
     Private Function loadJarvis(ByVal sName As String) As NAudioPlayer
-        Dim player As New NAudioPlayer(".\scripts\Iron Man files\Sounds\jarvis_" & sName & ".wav")
-        player.setVolume(jarvisVolume)
-        Return player
+        Return New NAudioPlayer(".\scripts\Iron Man files\Sounds\jarvis_" & sName & ".wav")
     End Function
+
+    ''' <summary>
+    ''' Hands jarvisVolume to the eight loaded voices.
+    ''' </summary>
+    Private Sub setJarvisVolume()
+        For Each voice As NAudioPlayer In {jarvis_congrats_1, jarvis_congrats_2, jarvis_congrats_3, jarvis_congrats_4,
+                                           jarvis_enemy, jarvis_warning, jarvis_warning_2, jarvis_warning_3}
+            voice.setVolume(jarvisVolume)
+        Next
+    End Sub
 
 #Region "Armors"
     ''' <summary>

@@ -334,7 +334,7 @@ Partial Public Class IronMan
                 End If
 
                 'Speed indicator
-                If Player.Character.Health < 35 * Player.Character.Health / 100 Then
+                If Player.Character.Health < 35 * Player.Character.MaxHealth / 100 Then
                     drawSpriteAux2(e, texHUD, 200, 864, 367, 325, 0, Color.Red, False)
                     color2 = Color.Red
                 Else

@@ -892,7 +892,7 @@ Partial Public Class IronMan
                 groundDist = World.GetGroundPosition(myFlyHabs.Position, GroundType.Highest).DistanceTo(myFlyHabs.Position)
 
                 'turns off the flight when the vehicle lands or hits something near the ground
-                If timeOfFlight > 200 AndAlso (Not bMoveFDown) Then
+                If timeOfFlight >= 200 AndAlso (Not bMoveFDown) Then
                     If (FlightSpeedChange - myFlyHabs.Velocity).Length() > 10 OrElse lastXFlight <= -40 Then
                         If groundDist <= 1.2 Then
                             switchFlight(False, False, False)

@@ -33,4 +33,29 @@ Public Class FlightTests
         Assert.Null(host.Me1.CurrentVehicle)
         Assert.True(host.Me1.isRagdoll)
     End Sub
+
+    <Fact>
+    Public Sub HeldMoveForwardSpeedsPastTheFastSpeedIntoTheFastPose()
+        Dim host = GameHost.Started("[general]" & vbLf & "speedFast=30" & vbLf)
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 90")
+        Assert.True(host.Me1.CurrentVehicle.Speed > 30)
+        Assert.Contains("free_fall_fast", host.Run("state"))
+    End Sub
+
+    <Fact>
+    Public Sub TheMouseTurnsTheFlight()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 30", "mouse 0.3 0", "tick 30")
+        Assert.True(host.Me1.Position.X > 3)
+    End Sub
+
+    <Fact>
+    Public Sub DivingIntoTheGroundEndsTheFlight()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 60", "mouse 0 0.6", "tick", "mouse 0 0.6", "tick", "release MoveForward", "tick 20")
+        Assert.Null(host.Me1.CurrentVehicle)
+    End Sub
 End Class

@@ -38,4 +38,13 @@ Public Class HudTests
         Assert.Contains("line 637.71 360 642.29 360 1.52 #64FF0000", frame)
         Assert.DoesNotContain("sprite", frame)
     End Sub
+
+    <Fact>
+    Public Sub TheIndicatorTurnsRedUnderAThirdOfMaxHealth()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        Assert.True(Has(host, "HUD 1\HUD.png", "137.14 592.46 251.66 222.86 0 #FFFFFFFF"))
+        host.Me1.Health = 300
+        Assert.True(Has(host, "HUD 1\HUD.png", "137.14 592.46 251.66 222.86 0 #FFFF0000"))
+    End Sub
 End Class

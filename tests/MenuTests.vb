@@ -55,4 +55,14 @@ Public Class MenuTests
         host.MenuRow(8)
         Assert.Contains("You need to equip an armor first", host.Run("key Enter", "tick"))
     End Sub
+
+    <Fact>
+    Public Sub TheVolumeRowSetsTheLoadedVoices()
+        Dim host = GameHost.Started()
+        host.MenuRow(7)
+        host.Run("key Enter")
+        Dim script As Object = host.Engine.Scripts(0)
+        Dim voice As Object = script.GetType().GetField("jarvis_enemy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(script)
+        Assert.Equal(0.6, voice.getVolume(), 5)
+    End Sub
 End Class

@@ -51,4 +51,12 @@ Public Class WeaponTests
         Assert.True(ped.isRagdoll)
         Assert.True(ped.Position.Y > 10)
     End Sub
+
+    <Fact>
+    Public Sub ARocketOnAHelicopterDamagesIt()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("spawn car maverick 0 20 1", "key D3", "hold Aim", "tick 20", "key NumPad0", "tick 80")
+        Assert.True(host.Engine.Vehicles.Last().Health < 1000)
+    End Sub
 End Class

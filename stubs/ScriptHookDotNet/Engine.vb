@@ -48,6 +48,7 @@ Namespace ScriptHost
         Public Pace As Boolean = True
         Public Out As TextWriter = Console.Out
         Public GameCamPitch As Single
+        Public GameCamHeading As Single
         Private ReadOnly clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
         Private lastTexts As New HashSet(Of String)
         Private soundId As Integer
@@ -95,12 +96,13 @@ Namespace ScriptHost
             Return a.Position.DistanceTo(b.Position) <= a.Radius + b.Radius
         End Function
 
+        ''' <summary>On foot the game camera looks the player's way; in a vehicle the mouse turns it.</summary>
         Public Function GameCameraRotation() As Vector3
-            Return New Vector3(GameCamPitch, 0, Player.Character.Heading)
+            Return New Vector3(GameCamPitch, 0, If(Player.Character.CurrentVehicle Is Nothing, Player.Character.Heading, GameCamHeading))
         End Function
 
         Public Function GameCameraPosition() As Vector3
-            Return Player.Character.Position - Helper.HeadingToDirection(Player.Character.Heading) * 3.5F + New Vector3(0, 0, 0.6F)
+            Return Player.Character.Position - Helper.HeadingToDirection(GameCameraRotation().Z) * 3.5F + New Vector3(0, 0, 0.6F)
         End Function
 
         Public Function IsOnScreen(position As Vector3) As Boolean
@@ -126,10 +128,10 @@ Namespace ScriptHost
         Public Sub Explode(position As Vector3, power As Single)
             Log("ADD_EXPLOSION", {position, power})
             For Each p In Peds.ToList()
-                If p.Position.DistanceTo(position) < 4 AndAlso Not p.Proofs(2) Then p.Health -= 100
+                If p.Position.DistanceTo(position) - p.Radius < 4 AndAlso Not p.Proofs(2) Then p.Health -= 100
             Next
             For Each v In Vehicles.ToList()
-                If v.Position.DistanceTo(position) < 4 AndAlso v.CanBeDamaged Then v.Health -= 400
+                If v.Position.DistanceTo(position) - v.Radius < 4 AndAlso v.CanBeDamaged Then v.Health -= 400
             Next
         End Sub
 #End Region
@@ -162,6 +164,7 @@ Namespace ScriptHost
                 If Time - deadSince > 4000 Then me1.Health = me1.MaxHealth : me1.isRagdoll = False : deadSince = -1
             End If
             Player.ApplyWanted()
+            If me1.CurrentVehicle Is Nothing Then GameCamHeading = me1.Heading
             For Each v In Vehicles.ToList()
                 Dim driver As Ped = v.Driver
                 If driver IsNot Nothing AndAlso driver.Task.Current = "DriveTo" AndAlso Not v.frozen Then
@@ -175,10 +178,14 @@ Namespace ScriptHost
                     If gap.Length() >= 2 Then v.Heading = Helper.DirectionToHeading(gap)
                 End If
                 ' Vehicles stay at the height they are put at; they slow down by themselves unless
-                ' they are driving somewhere.
+                ' they are driving somewhere. A driven one keeps nearly all its speed along its
+                ' direction, so the speed set is the speed read on the next frame.
                 Dim damping As Double = 0.8
                 If driver IsNot Nothing Then damping = If(driver.Task.Current = "DriveTo", 1, 0.9)
+                Dim d As Vector3 = v.Direction
+                Dim forward As Single = v.vel.X * d.X + v.vel.Y * d.Y + v.vel.Z * d.Z
                 Move(v, sec, False, damping, dt)
+                If driver IsNot Nothing Then v.vel += d * (forward * CSng(Math.Pow(0.99, dt / 40)) - (v.vel.X * d.X + v.vel.Y * d.Y + v.vel.Z * d.Z))
             Next
             For Each p In Peds.ToList()
                 If p.Vehicle Is Nothing Then Move(p, sec, False, 0.95, dt)
@@ -439,9 +446,10 @@ Namespace ScriptHost
                     For i As Integer = 0 To 3 : Sticks(i) = Integer.Parse(w(i + 1)) : Next
                 Case "mouse"
                     ' While the player has control, moving the mouse up or down also tilts the game
-                    ' camera, 90 degrees per unit.
+                    ' camera, 90 degrees per unit, and in a vehicle sideways turns it.
                     MouseMovement = New Vector2(F(w(1)), F(w(2)))
                     If Player.Control Then GameCamPitch = Math.Max(-89, Math.Min(89, GameCamPitch - MouseMovement.Y * 90))
+                    If Player.Control Then GameCamHeading = (GameCamHeading - MouseMovement.X * 90 + 360) Mod 360
                 Case "arrest" : ArrestedUntil = Time + 3000
                 Case "console"
                     For Each s In Scripts : Guard(Sub() s.RaiseConsole(rest)) : Next
