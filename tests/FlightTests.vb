@@ -1,6 +1,14 @@
 Imports GTA
 
 Public Class FlightTests
+    ''' <summary>Mark III on, taken off and hovering.</summary>
+    Private Shared Function Hovering(Optional settings As String = Nothing) As GameHost
+        Dim host = GameHost.Started(settings)
+        host.Equip(2)
+        host.Run("hold Jump", "tick 14", "release Jump", "tick 10")
+        Return host
+    End Function
+
     <Fact>
     Public Sub HoldingJumpTakesOffTheMoveKeysSteerAndJumpAgainLandsWithFallDamage()
         Dim host = GameHost.Started()
@@ -36,26 +44,23 @@ Public Class FlightTests
 
     <Fact>
     Public Sub HeldMoveForwardSpeedsPastTheFastSpeedIntoTheFastPose()
-        Dim host = GameHost.Started("[general]" & vbLf & "speedFast=30" & vbLf)
-        host.Equip(2)
-        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 90")
+        Dim host = Hovering("[general]" & vbLf & "speedFast=30" & vbLf)
+        host.Run("hold MoveForward", "tick 90")
         Assert.True(host.Me1.CurrentVehicle.Speed > 30)
         Assert.Contains("free_fall_fast", host.Run("state"))
     End Sub
 
     <Fact>
     Public Sub TheMouseTurnsTheFlight()
-        Dim host = GameHost.Started()
-        host.Equip(2)
-        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 30", "mouse 0.3 0", "tick 30")
+        Dim host = Hovering()
+        host.Run("hold MoveForward", "tick 30", "mouse 0.3 0", "tick 30")
         Assert.True(host.Me1.Position.X > 3)
     End Sub
 
     <Fact>
     Public Sub DivingIntoTheGroundEndsTheFlight()
-        Dim host = GameHost.Started()
-        host.Equip(2)
-        host.Run("hold Jump", "tick 14", "release Jump", "tick 10", "hold MoveForward", "tick 60", "mouse 0 0.6", "tick", "mouse 0 0.6", "tick", "release MoveForward", "tick 20")
+        Dim host = Hovering()
+        host.Run("hold MoveForward", "tick 60", "mouse 0 0.6", "tick", "mouse 0 0.6", "tick", "release MoveForward", "tick 20")
         Assert.Null(host.Me1.CurrentVehicle)
     End Sub
 End Class

@@ -111,7 +111,7 @@ Namespace ScriptHost
             Dim dist As Single = d.Length()
             If dist < 0.01 OrElse dist > 300 Then Return False
             Dim dir As Vector3 = cam.Direction
-            Dim cosA As Double = (d.X * dir.X + d.Y * dir.Y + d.Z * dir.Z) / dist
+            Dim cosA As Double = Dot(d, dir) / dist
             Return cosA > Math.Cos(50 * Math.PI / 180)
         End Function
 
@@ -183,9 +183,9 @@ Namespace ScriptHost
                 Dim damping As Double = 0.8
                 If driver IsNot Nothing Then damping = If(driver.Task.Current = "DriveTo", 1, 0.9)
                 Dim d As Vector3 = v.Direction
-                Dim forward As Single = v.vel.X * d.X + v.vel.Y * d.Y + v.vel.Z * d.Z
+                Dim forward As Single = Dot(v.vel, d)
                 Move(v, sec, False, damping, dt)
-                If driver IsNot Nothing Then v.vel += d * (forward * CSng(Math.Pow(0.99, dt / 40)) - (v.vel.X * d.X + v.vel.Y * d.Y + v.vel.Z * d.Z))
+                If driver IsNot Nothing Then v.vel += d * (forward * CSng(Math.Pow(0.99, dt / 40)) - Dot(v.vel, d))
             Next
             For Each p In Peds.ToList()
                 If p.Vehicle Is Nothing Then Move(p, sec, False, 0.95, dt)
@@ -222,10 +222,14 @@ Namespace ScriptHost
 
         Private Shared Function SegmentDistance(p As Vector3, a As Vector3, b As Vector3) As Single
             Dim ab As Vector3 = b - a
-            Dim l2 As Single = ab.X * ab.X + ab.Y * ab.Y + ab.Z * ab.Z
+            Dim l2 As Single = Dot(ab, ab)
             If l2 = 0 Then Return p.DistanceTo(a)
-            Dim t As Single = Math.Max(0, Math.Min(1, ((p.X - a.X) * ab.X + (p.Y - a.Y) * ab.Y + (p.Z - a.Z) * ab.Z) / l2))
+            Dim t As Single = Math.Max(0, Math.Min(1, Dot(p - a, ab) / l2))
             Return p.DistanceTo(a + ab * t)
+        End Function
+
+        Private Shared Function Dot(a As Vector3, b As Vector3) As Single
+            Return a.X * b.X + a.Y * b.Y + a.Z * b.Z
         End Function
 #End Region
 
@@ -282,7 +286,7 @@ Namespace ScriptHost
                 Case "SET_CAR_FORWARD_SPEED"
                     ' Only the part of the velocity along the vehicle's direction is replaced.
                     Dim d As Vector3 = veh.Direction
-                    veh.vel += d * (num(1) - (veh.vel.X * d.X + veh.vel.Y * d.Y + veh.vel.Z * d.Z))
+                    veh.vel += d * (num(1) - Dot(veh.vel, d))
                 Case "SET_OBJECT_INITIAL_VELOCITY" : obj.vel = New Vector3(num(1), num(2), num(3))
                 Case "SET_CAR_COLLISION", "SET_CHAR_COLLISION", "SET_OBJECT_COLLISION" : CType(args(0), Entity).Collision = CBool(args(1))
                 Case "SET_OBJECT_RECORDS_COLLISIONS" : obj.RecordsCollisions = CBool(args(1)) : obj.Collided = False
@@ -448,8 +452,10 @@ Namespace ScriptHost
                     ' While the player has control, moving the mouse up or down also tilts the game
                     ' camera, 90 degrees per unit, and in a vehicle sideways turns it.
                     MouseMovement = New Vector2(F(w(1)), F(w(2)))
-                    If Player.Control Then GameCamPitch = Math.Max(-89, Math.Min(89, GameCamPitch - MouseMovement.Y * 90))
-                    If Player.Control Then GameCamHeading = (GameCamHeading - MouseMovement.X * 90 + 360) Mod 360
+                    If Player.Control Then
+                        GameCamPitch = Math.Max(-89, Math.Min(89, GameCamPitch - MouseMovement.Y * 90))
+                        GameCamHeading = (GameCamHeading - MouseMovement.X * 90 + 360) Mod 360
+                    End If
                 Case "arrest" : ArrestedUntil = Time + 3000
                 Case "console"
                     For Each s In Scripts : Guard(Sub() s.RaiseConsole(rest)) : Next
