@@ -386,7 +386,7 @@ goodDirection:
     End Sub
 
     Public Shared Sub drawTextAuxEffect2(ByVal e As GTA.GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double, ByVal col As Drawing.Color)
-        e.Graphics.DrawRectangle(840, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Drawing.Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Drawing.Color.FromArgb(100, 0, 0, 0))
         e.Graphics.DrawText(text, (x + 2) * width_Coef, (y + 2) * height_Coef, Drawing.Color.Blue)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, col)
     End Sub
@@ -456,13 +456,13 @@ goodDirection:
     ''' </summary>
     Private Sub drawFrameAux(ByVal e As GTA.GraphicsEventArgs, ByVal x As Double, ByVal y As Double, ByVal w As Double, ByVal h As Double, ByVal lw As Double, ByVal col As Drawing.Color)
         'Upper side
-        drawLineAux(e, x - (w / 2), y - (h / 2), x + (w / 2), y - (h / 2), 2, Color.FromArgb(150, 255, 255, 255))
+        drawLineAux(e, x - (w / 2), y - (h / 2), x + (w / 2), y - (h / 2), lw, col)
         'Lower side
-        drawLineAux(e, x - (w / 2), y + (h / 2), x + (w / 2), y + (h / 2), 2, Color.FromArgb(150, 255, 255, 255))
+        drawLineAux(e, x - (w / 2), y + (h / 2), x + (w / 2), y + (h / 2), lw, col)
         'Left side
-        drawLineAux(e, x - (w / 2), y - (h / 2), x - (w / 2), y + (h / 2), 2, Color.FromArgb(150, 255, 255, 255))
+        drawLineAux(e, x - (w / 2), y - (h / 2), x - (w / 2), y + (h / 2), lw, col)
         'Right side
-        drawLineAux(e, x + (w / 2), y - (h / 2), x + (w / 2), y + (h / 2), 2, Color.FromArgb(150, 255, 255, 255))
+        drawLineAux(e, x + (w / 2), y - (h / 2), x + (w / 2), y + (h / 2), lw, col)
 
     End Sub
 

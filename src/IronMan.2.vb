@@ -72,7 +72,7 @@ Partial Public Class IronMan
             saveArmorCFG(playerArmor)
         End If
         ' Rows 6 to 8 move the back offset in 0.01 steps, rows 9 to 11 turn it in steps of 1.
-        If key = Keys.Add Then
+        If key = Keys.Add AndAlso bArmorON Then
             If armorOptionsMenuIndex = 6 Then
                 playerArmor.back_rep_x_off += 0.01
             End If
@@ -93,7 +93,7 @@ Partial Public Class IronMan
             End If
             saveArmorCFG(playerArmor)
         End If
-        If key = Keys.Subtract Then
+        If key = Keys.Subtract AndAlso bArmorON Then
             If armorOptionsMenuIndex = 6 Then
                 playerArmor.back_rep_x_off -= 0.01
             End If
@@ -240,9 +240,9 @@ Partial Public Class IronMan
             End If
             bDrawTargetOther = False
             targetsListDarts.Clear()
-            ' Armour counts as on whenever the last menu row was not picked; this runs after both
-            ' branches and replaces the False set when helper creation fails.
-            bArmorON = armorMenuIndex < TArmorList.Count - 1
+            ' Armour counts as on only when the picked row's armour was put on, so a failed helper
+            ' creation leaves it off.
+            bArmorON = armorMenuIndex < TArmorList.Count - 1 AndAlso playerArmor Is TArmorList(armorMenuIndex)
             bShowArmorMenu = False
             If bTmpFlightState Then switchFlight(False, False)
             If Exists(Game.DefaultCamera) Then

@@ -218,7 +218,8 @@ Partial Public Class IronMan
                                 liftedCarOriginalRotation.X = 0
                                 liftedCarOriginalRotation.Y = 0
 
-                                ' The car is attached only if the animation got past 60%.
+                                ' The car is attached only if the animation got past 60%;
+                                ' otherwise it is let go.
                                 If animTime > 0.6 Then
                                     securePlayAnim(Player.Character, animSetLiftCars_loop, animLiftCar_Loop, 8, CType(1296, AnimationFlags))
                                     Native.Function.Call("set_car_collision", liftedCar, False)
@@ -227,6 +228,8 @@ Partial Public Class IronMan
                                     ' For example, a model 1.5 tall gives -0.42.
                                     Native.Function.Call("ATTACH_CAR_TO_OBJECT_PHYSICALLY", liftedCar, liftCar_AttachPoint, False, 0, liftedCarDimensions.Z * -0.28, 0.5, 0, 0, 0, 0, 0, 0)
                                     Wait(50)
+                                Else
+                                    liftedCar = Nothing
                                 End If
                                 Player.Character.FreezePosition = False
                                 Exit For
@@ -287,6 +290,9 @@ Partial Public Class IronMan
                                             End If
                                             Wait(10)
                                         End While
+                                        ' A pick that never got past 60% attached nothing, so the
+                                        ' pole is let go.
+                                        If poleFirstStep Then grabbedPole = Nothing
 
                                         Player.Character.FreezePosition = False
                                         Exit For

@@ -317,7 +317,7 @@ Partial Public Class IronMan
 
             ElseIf Not towerArmorMenu.bMenuON AndAlso Player.Character.Position.DistanceTo(towerArmorSelectorPos) < 1.0F Then
 
-                Call towerArmorMenu.updateAdditionalDescription("actualArmor", ArmorInTowerList.Item(towerArmorIndex).displayName)
+                Call towerArmorMenu.updateAdditionalDescription("actualArmor", ArmorInTowerList.Item(0).displayName)
                 If XControl.usingController() Then
                     Call towerArmorMenu.updateDescription("select", "A - Select armor")
                     Call towerArmorMenu.updateDescription("cancel", "B - Cancel")

@@ -270,12 +270,15 @@ lblListaBlips:
                 'lista blips
 
                 For i = CShort(TEnemyBlipList.Count - 1) To 0 Step -1
-                    ' When the wanted level is gone, tracked peds and vehicles are released and
-                    ' the entries are dropped.
+                    ' When the wanted level is gone, tracked peds and vehicles are released, their
+                    ' blips deleted and the entries dropped.
                     If (wantedLevel <= 0) AndAlso Exists(TEnemyBlipList.Item(i).p) AndAlso TEnemyBlipList.Item(i).p.PedType = CType(2, PedType) Then
                         TEnemyBlipList.Item(i).p.NoLongerNeeded()
                         If Exists(TEnemyBlipList.Item(i).v) Then
                             TEnemyBlipList.Item(i).v.NoLongerNeeded()
+                        End If
+                        If Exists(TEnemyBlipList.Item(i).blip) Then
+                            TEnemyBlipList.Item(i).blip.Delete()
                         End If
 
                         TEnemyBlipList.RemoveAt(i)

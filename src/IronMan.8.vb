@@ -22,7 +22,7 @@ Partial Public Class IronMan
                         If Exists(.blip) Then
                             .blip.Delete()
                         End If
-                        Exit Sub
+                        Continue For
                     End If
                     If .p.Health > 0 Then
                         '原版
@@ -80,14 +80,14 @@ Partial Public Class IronMan
                                 ' still includes vertical speed.
                                 v.Z = 0
                                 Dim dist As Double
-                                If dist > 10 AndAlso v.DistanceTo(Vector3.Zero) < 1 Then
-                                    v = .p.Direction
-                                End If
-                                .p.Velocity = v
                                 If Not Exists(targetPed) Then
                                     targetPed = Player.Character
                                 End If
                                 dist = .p.Position.DistanceTo(targetPed.Position)
+                                If dist > 10 AndAlso v.DistanceTo(Vector3.Zero) < 1 Then
+                                    v = .p.Direction
+                                End If
+                                .p.Velocity = v
 
                                 ' stuck
                                 If dist > 30 Then
@@ -102,7 +102,7 @@ Partial Public Class IronMan
                                         If .stuckTime < 1500 Then
                                             .stuckTime += intervalFix()
                                         End If
-                                    Else
+                                    ElseIf .stuckTime > 0 Then
                                         .stuckTime -= intervalFix()
                                     End If
                                 Else
@@ -295,7 +295,7 @@ Partial Public Class IronMan
                                     .AimingTime = 0
                                 Else
                                     If .AimingTime < 500 Then
-                                        hasEnemySound = (.enemy AndAlso .targetPed = Player.Character AndAlso .AimingTime > 100)
+                                        hasEnemySound = hasEnemySound OrElse (.enemy AndAlso .targetPed = Player.Character AndAlso .AimingTime > 100)
                                         If Exists(.heli) AndAlso .p.CurrentVehicle = .heli Then
                                             ' Moving one unit to the side changes the distance to
                                             ' the target by about the cosine of the angle between

@@ -101,7 +101,7 @@ Partial Public Class IronMan
                             GTA.Native.Function.Call("DRAW_CHECKPOINT", vShootToo.X, vShootToo.Y, vShootToo.Z, 5, 0, 255, 0)
                             If item.Position.DistanceTo(vShootToo) < 1.7 Then
                                 For Each itemDart In DartsList
-                                    If Exists(itemDart.targetVeh) = False AndAlso LaunchedDartsList.IndexOf(itemDart) < 0 Then
+                                    If Exists(itemDart.targetVeh) = False AndAlso Exists(itemDart.targetSuperGuy) = False AndAlso LaunchedDartsList.IndexOf(itemDart) < 0 Then
                                         itemDart.target = Nothing
                                         itemDart.targetVeh = item
                                         itemDart.targetSuperGuy = Nothing
@@ -136,7 +136,7 @@ Partial Public Class IronMan
                                 ' This skips to the next enemy, since this one already has a dart.
                                 If targetLocked Then Continue For
                                 For Each itemDart In DartsList
-                                    If Exists(itemDart.targetSuperGuy) = False AndAlso LaunchedDartsList.IndexOf(itemDart) < 0 Then
+                                    If Exists(itemDart.targetSuperGuy) = False AndAlso Exists(itemDart.targetVeh) = False AndAlso LaunchedDartsList.IndexOf(itemDart) < 0 Then
                                         itemDart.target = Nothing
                                         itemDart.targetVeh = Nothing
                                         itemDart.targetSuperGuy = item.p
@@ -312,6 +312,7 @@ Partial Public Class IronMan
                         DartsList(indexCheckDartShoot).target = Nothing
                         DartsList(indexCheckDartShoot).targetVeh = Nothing
                         DartsList(indexCheckDartShoot).targetSuperGuy = Nothing
+                        DartsList(indexCheckDartShoot).targetReady = False
                         Exit Sub
                     End If
                     DartsList(indexCheckDartShoot).launched = True

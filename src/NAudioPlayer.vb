@@ -20,7 +20,11 @@ Public Class NAudioPlayer
             dso.Init(wc)
             length = CInt(wc.TotalTime.TotalMilliseconds)
             bWorking = True
-        Catch : End Try
+        Catch
+            ' A failed load lets go of the file and the device it opened.
+            If dso IsNot Nothing Then dso.Dispose()
+            If wfr IsNot Nothing Then wfr.Dispose()
+        End Try
     End Sub
     Sub setVolume(dVolumeMulti As Double)
         If bWorking = False Then Exit Sub

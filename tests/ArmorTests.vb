@@ -46,6 +46,16 @@ Public Class ArmorTests
     End Sub
 
     <Fact>
+    Public Sub AddAndSubtractInTheOpenOptionsChangeNothingOnceTheArmorIsOff()
+        Dim host = GameHost.Started()
+        host.Equip(MarkIII)
+        OptionsMenu(host)
+        host.Run("pos 16 56 232", "tick", "key E", "tick 5")
+        Assert.Equal("player", host.Me1.Model.Name)
+        Assert.DoesNotContain("error", host.Run("key Add", "key Subtract", "tick"))
+    End Sub
+
+    <Fact>
     Public Sub AKeyMissingFromTheArmorFileTakesItsDefault()
         Dim host = GameHost.Started()
         host.Equip(Drone)

@@ -56,4 +56,18 @@ Public Class SuperGuyTests
         Assert.Equal(3, host.Engine.Player.WantedLevel)
         Assert.Single(Drones(host))
     End Sub
+
+    <Fact>
+    Public Sub TheCopBlipsGoWithTheWantedLevel()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Engine.Player.WantedLevel = 1
+        host.Run("spawn ped m_y_cop 3 50 1")
+        host.Engine.Peds.Last().PedType = PedType.Cop
+        host.Run("tick 105")
+        Assert.Single(host.Engine.Blips.Where(Function(b) b.Color = CType(6, BlipColor)))
+        host.Engine.Player.WantedLevel = 0
+        host.Run("tick 105")
+        Assert.Empty(host.Engine.Blips.Where(Function(b) b.Color = CType(6, BlipColor)))
+    End Sub
 End Class

@@ -42,6 +42,22 @@ Public Class WeaponTests
     End Sub
 
     <Fact>
+    Public Sub RocketsLockOnAVehicleAndAnEnemyUnderTheAimTogether()
+        Dim host = GameHost.Started()
+        host.Equip(2)
+        host.Run("key F12", "tick", "spawn car sultan 0 30 0")
+        Dim car As Vehicle = host.Engine.Vehicles.Last()
+        Dim enemy As Ped = host.Engine.Peds.Single(Function(p) p.Model.Name = "im_drone")
+        ' Held above the line of the car's rocket, so each rocket reaches only its own target.
+        enemy.Position = New Vector3(-0.7, 12, 3.2)
+        enemy.FreezePosition = True
+        Dim health As Integer = enemy.Health
+        host.Run("key D3", "hold Aim", "tick 20", "key NumPad0", "tick 80")
+        Assert.True(car.Health < 1000)
+        Assert.True(enemy.Health < health)
+    End Sub
+
+    <Fact>
     Public Sub TheHandRepulsorPushesAndBurnsThePedInFront()
         Dim host = GameHost.Started()
         host.Equip(2)
