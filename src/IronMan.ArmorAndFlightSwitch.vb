@@ -358,7 +358,7 @@ Partial Public Class IronMan
         Next
         Dim i, j As Short
 
-        If gunMode = 1 Then '|_ needed at first use
+        If gunMode = gunMode_Darts Then '|_ needed at first use
             For i = 0 To DartsList.Count - 1
                 ' Even and odd darts alternate between two attach offsets; gunMode values other
                 ' than 1 and 2 leave the positions as they were.
@@ -374,7 +374,7 @@ Partial Public Class IronMan
                 DartsList(i).Hide()
             Next
 
-        ElseIf gunMode = 2 Then
+        ElseIf gunMode = gunMode_Rockets Then
             For j = 0 To DartsList.Count - 1
                 If j Mod 2 = 0 Then
                     DartsList(j).attachPos = Vector3.RelativeTop * 0.05F

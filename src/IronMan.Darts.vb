@@ -21,7 +21,7 @@ Partial Public Class IronMan
             ' Locking starts only after aiming has been held for more than 300 ms. Releasing the
             ' aim drops the targets of all unlaunched darts.
             If bAimDown AndAlso Now.Subtract(timeNotAimDown).TotalMilliseconds > 300 Then
-                If gunMode = 1 Then
+                If gunMode = gunMode_Darts Then
                     Dim cTM As Short
                     ' Walks backwards so RemoveAt does not shift entries not yet visited. Only
                     ' peds that still exist, are on screen and are alive carry over from the last
@@ -79,7 +79,7 @@ Partial Public Class IronMan
                             End If
                         End If
                     Next
-                ElseIf gunMode = 2 Then
+                ElseIf gunMode = gunMode_Rockets Then
                     ' Vehicles are searched within radius 200 around a point 100 units ahead.
                     ' Unlike peds, their aim point is measured from the player, not the camera,
                     ' and the lock tolerance is 1.7.
@@ -280,7 +280,7 @@ Partial Public Class IronMan
     Private Sub launchDarts()
         ' Each shot adds 10 heat. A volley is cut off once heat is above 80 in mode 1 or above 90
         ' in mode 2, so the heat cannot pass 100 through launches.
-        If (gunMode = 1 AndAlso weaponHeat1 + 20 > 100) OrElse (gunMode = 2 AndAlso weaponHeat2 + 10 > 100) Then
+        If (gunMode = gunMode_Darts AndAlso weaponHeat1 + 20 > 100) OrElse (gunMode = gunMode_Rockets AndAlso weaponHeat2 + 10 > 100) Then
             indexCheckDartShoot = -1
         End If
         If indexCheckDartShoot > -1 Then

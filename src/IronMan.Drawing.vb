@@ -292,31 +292,31 @@ Partial Public Class IronMan
                     ' textures.
                     drawSpriteAux2(e, texWSelect, 840, 525, 300, 300, 0, color1, False)
 
-                    If gunMode = 0 Then
+                    If gunMode = gunMode_Bullets Then
                         drawSpriteAux2(e, texCannon, 840, 410, 80, 80, 0, color1, False)
                     Else
                         drawSpriteAux2(e, texCannon, 840, 410, 60, 60, 0, Color.FromArgb(255, 100, 100, 100), False)
                     End If
 
-                    If gunMode = 1 Then
+                    If gunMode = gunMode_Darts Then
                         drawSpriteAux2(e, texDarts, 950, 490, 80, 80, 0, color1, False)
                     Else
                         drawSpriteAux2(e, texDarts, 950, 490, 50, 50, 0, Color.FromArgb(255, 100, 100, 100), False)
                     End If
 
-                    If gunMode = 2 Then
+                    If gunMode = gunMode_Rockets Then
                         drawSpriteAux2(e, texRockets, 910, 612, 70, 70, 0, color1, True)
                     Else
                         drawSpriteAux2(e, texRockets, 910, 612, 50, 50, 0, Color.FromArgb(255, 100, 100, 100), False)
                     End If
 
-                    If gunMode = 3 Then
+                    If gunMode = gunMode_RepHand Then
                         drawSpriteAux2(e, texHandRep, 775, 612, 80, 80, 0, color1, False)
                     Else
                         drawSpriteAux2(e, texHandRep, 775, 612, 50, 50, 0, Color.FromArgb(255, 100, 100, 100), False)
                     End If
 
-                    If gunMode = 4 Then
+                    If gunMode = gunMode_RepChest Then
                         drawSpriteAux2(e, texChestRep, 730, 495, 80, 80, 0, color1, False)
                     Else
                         drawSpriteAux2(e, texChestRep, 730, 495, 50, 50, 0, Color.FromArgb(255, 100, 100, 100), False)
@@ -418,31 +418,31 @@ Partial Public Class IronMan
 
                 ' Each weapon has its own margin, so the gauge turns red once heat passes 84 (mode
                 ' 0), 80 (1), 90 (2), 60 (3) or 45 (4).
-                If gunMode = 0 Then
+                If gunMode = gunMode_Bullets Then
                     actualWeaponHeat = weaponHeat0
                     If weaponHeat0 + 16 > 100 Then
                         myColor = Color.Red
                     End If
                 End If
-                If gunMode = 1 Then
+                If gunMode = gunMode_Darts Then
                     actualWeaponHeat = weaponHeat1
                     If weaponHeat1 + 20 > 100 Then
                         myColor = Color.Red
                     End If
                 End If
-                If gunMode = 2 Then
+                If gunMode = gunMode_Rockets Then
                     actualWeaponHeat = weaponHeat2
                     If weaponHeat2 + 10 > 100 Then
                         myColor = Color.Red
                     End If
                 End If
-                If gunMode = 3 Then
+                If gunMode = gunMode_RepHand Then
                     actualWeaponHeat = weaponHeat3
                     If weaponHeat3 + 40 > 100 Then
                         myColor = Color.Red
                     End If
                 End If
-                If gunMode = 4 Then
+                If gunMode = gunMode_RepChest Then
                     actualWeaponHeat = weaponHeat4
                     If weaponHeat4 + 55 > 100 Then
                         myColor = Color.Red
@@ -501,15 +501,15 @@ Partial Public Class IronMan
                 bBlinkWeaponHeat = Not bBlinkWeaponHeat
 
                 'draw weapon
-                If gunMode = 0 Then
+                If gunMode = gunMode_Bullets Then
                     drawSpriteAux2(e, texCannon, 65, 837, 70, 70, 0, color1, False)
-                ElseIf gunMode = 1 Then
+                ElseIf gunMode = gunMode_Darts Then
                     drawSpriteAux2(e, texDarts, 65, 837, 60, 60, 0, color1, False)
-                ElseIf gunMode = 2 Then
+                ElseIf gunMode = gunMode_Rockets Then
                     drawSpriteAux2(e, texRockets, 65, 837, 60, 60, 0, color1, False)
-                ElseIf gunMode = 3 Then
+                ElseIf gunMode = gunMode_RepHand Then
                     drawSpriteAux2(e, texHandRep, 65, 837, 90, 90, 0, color1, False)
-                ElseIf gunMode = 4 Then
+                ElseIf gunMode = gunMode_RepChest Then
                     drawSpriteAux2(e, texChestRep, 65, 837, 80, 80, 0, color1, True)
                 End If
 

@@ -408,7 +408,7 @@ Partial Public Class IronMan
         If bWasAlive AndAlso Player.Character.Health <= 0 Then
 
             camMode = 0
-            gunMode = 0
+            gunMode = gunMode_Bullets
             bDrawTargetOther = False
             targetsListDarts.Clear()
 
@@ -1221,7 +1221,7 @@ Partial Public Class IronMan
             If camMode = 0 Then 'normal cam
                 If (Not bMoveBDown) AndAlso (Not bMoveLDown) AndAlso (Not bMoveRDown) Then
                     'camAim position is the point that the camera is aiming at
-                    If gunMode <> 3 AndAlso gunMode <> 4 Then
+                    If gunMode <> gunMode_RepHand AndAlso gunMode <> gunMode_RepChest Then
                         camAimPosition = Player.Character.GetOffsetPosition(Vector3.RelativeLeft * 0.6 + Vector3.RelativeTop) - Game.DefaultCamera.Direction * 2
                     Else
                         camAimPosition = Player.Character.GetOffsetPosition(Vector3.RelativeLeft * 0.5 + Vector3.RelativeTop) - Game.DefaultCamera.Direction
@@ -1275,7 +1275,7 @@ Partial Public Class IronMan
                 desCamX = -0.7
                 desCamy = -2
 
-                If gunMode = 3 OrElse gunMode = 4 Then
+                If gunMode = gunMode_RepHand OrElse gunMode = gunMode_RepChest Then
                     desCamX = -0.6
                     desCamy = -3.5
                 End If
@@ -1300,7 +1300,7 @@ Partial Public Class IronMan
 
                 ' In gun mode 4, the camera backs off less as the pitch grows. For example, a
                 ' pitch of -20 gives a target of -3.5 + 0.5 = -3.0.
-                If gunMode = 4 Then
+                If gunMode = gunMode_RepChest Then
                     desCamY2 = desCamy + Math.Abs(Game.CurrentCamera.Rotation.X / 40)
                     If camYAttach > desCamY2 Then
                         camYAttach -= 0.1
@@ -1320,7 +1320,7 @@ Partial Public Class IronMan
                 End If
             End If
 
-            If gunMode = 4 Then
+            If gunMode = gunMode_RepChest Then
                 ' Gun mode 4 raises the camera as it pitches down. For example, a pitch of -30
                 ' gives 0.5 + 0.5 = 1.0.
                 camZAttach = 0.5 - Game.CurrentCamera.Rotation.X / 60
@@ -1430,48 +1430,48 @@ Partial Public Class IronMan
                 ' form a row, and 3 steps right to 2. Up moves 2 to 1, 3 to 4, and 1 or 4 to 0.
                 ' Down moves 1 to 2 and 4 to 3.
                 If WeapXSelection > 0.05 Then
-                    If gunMode = 4 Then
-                        gunMode = 0
-                    ElseIf gunMode = 0 Then
-                        gunMode = 1
-                    ElseIf gunMode = 3 Then
-                        gunMode = 2
+                    If gunMode = gunMode_RepChest Then
+                        gunMode = gunMode_Bullets
+                    ElseIf gunMode = gunMode_Bullets Then
+                        gunMode = gunMode_Darts
+                    ElseIf gunMode = gunMode_RepHand Then
+                        gunMode = gunMode_Rockets
                     End If
 
                     bDrawTargetOther = False
                     targetsListDarts.Clear()
 
                 ElseIf WeapXSelection < -0.05 Then
-                    If gunMode = 0 Then
-                        gunMode = 4
-                    ElseIf gunMode = 1 Then
-                        gunMode = 0
-                    ElseIf gunMode = 2 Then
-                        gunMode = 3
-                    ElseIf gunMode = 3 Then
-                        gunMode = 4
+                    If gunMode = gunMode_Bullets Then
+                        gunMode = gunMode_RepChest
+                    ElseIf gunMode = gunMode_Darts Then
+                        gunMode = gunMode_Bullets
+                    ElseIf gunMode = gunMode_Rockets Then
+                        gunMode = gunMode_RepHand
+                    ElseIf gunMode = gunMode_RepHand Then
+                        gunMode = gunMode_RepChest
                     End If
                     bDrawTargetOther = False
                     targetsListDarts.Clear()
                 End If
 
                 If WeapYSelection < -0.05 Then
-                    If gunMode = 2 Then
-                        gunMode = 1
-                    ElseIf gunMode = 3 Then
-                        gunMode = 4
-                    ElseIf gunMode = 1 Then
-                        gunMode = 0
-                    ElseIf gunMode = 4 Then
-                        gunMode = 0
+                    If gunMode = gunMode_Rockets Then
+                        gunMode = gunMode_Darts
+                    ElseIf gunMode = gunMode_RepHand Then
+                        gunMode = gunMode_RepChest
+                    ElseIf gunMode = gunMode_Darts Then
+                        gunMode = gunMode_Bullets
+                    ElseIf gunMode = gunMode_RepChest Then
+                        gunMode = gunMode_Bullets
                     End If
                     bDrawTargetOther = False
                     targetsListDarts.Clear()
                 ElseIf WeapYSelection > 0.05 Then
-                    If gunMode = 1 Then
-                        gunMode = 2
-                    ElseIf gunMode = 4 Then
-                        gunMode = 3
+                    If gunMode = gunMode_Darts Then
+                        gunMode = gunMode_Rockets
+                    ElseIf gunMode = gunMode_RepChest Then
+                        gunMode = gunMode_RepHand
                     End If
                     bDrawTargetOther = False
                     targetsListDarts.Clear()

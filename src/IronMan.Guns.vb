@@ -12,7 +12,7 @@ Partial Public Class IronMan
     ''' </summary>
     Private Sub gunsTick()
         '################ SUPER CANNON
-        If playerArmor.superCannon AndAlso gunMode = 0 AndAlso superCannonHitObject.isAttachedSomewhere = False Then
+        If playerArmor.superCannon AndAlso gunMode = gunMode_Bullets AndAlso superCannonHitObject.isAttachedSomewhere = False Then
             ' Flight ends when the shell hits something or passes 100 units from the player.
             ' Either case runs the impact branch at its current position.
             If Native.Function.Call(Of Boolean)("has_object_collided_with_anything", superCannonHitObject) = False AndAlso superCannonHitObject.Position.DistanceTo(player.Character.Position) < 100.0F Then
@@ -97,7 +97,7 @@ Partial Public Class IronMan
         Next
 
         '################ SPECIAL SOUND
-        If bAimDown AndAlso gunMode = 0 AndAlso playerArmor.weaponSet = 1 Then
+        If bAimDown AndAlso gunMode = gunMode_Bullets AndAlso playerArmor.weaponSet = 1 Then
             ' Stopping first keeps a single instance on IDsndCannonRotate. The loop is restarted
             ' each tick while aiming with weapon set 1.
             Native.Function.Call("stop_sound", IDsndCannonRotate)
@@ -108,17 +108,17 @@ Partial Public Class IronMan
 
         '################ MANAGE ARM ANIMS FOR SHOOTING
         If bAimDown Then
-            If gunMode = 0 OrElse gunMode = 2 OrElse gunMode = 3 Then
+            If gunMode = gunMode_Bullets OrElse gunMode = gunMode_Rockets OrElse gunMode = gunMode_RepHand Then
                 ' Arm poses check myFlyHabs speed with <=, while the cannons below check
                 ' myRealSpeed with a strict <.
                 If bAttackDown AndAlso myFlyHabs.Speed <= speedSlow Then
-                    If gunMode <> 3 Then
+                    If gunMode <> gunMode_RepHand Then
                         timeKeeArmAnim = 200
                     Else
                         timeKeeArmAnim = 400
                     End If
 
-                    If (gunMode = 0 AndAlso playerArmor.handCannon) OrElse (gunMode = 3) OrElse (gunMode = 2 AndAlso playerArmor.weaponSet = 0) Then
+                    If (gunMode = gunMode_Bullets AndAlso playerArmor.handCannon) OrElse (gunMode = gunMode_RepHand) OrElse (gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = 0) Then
                         If player.Character.Animation.isPlaying(animSetPointArm, "dir_traffic_idle") = False Then
                             player.Character.Animation.Play(animSetPointArm, "dir_traffic_idle", 3.5F, CType(32, AnimationFlags))
                             ' This delays the first hand-cannon shot while the arm rises.
@@ -150,7 +150,7 @@ Partial Public Class IronMan
 skipAnimArmReset:
 
         '################ MANAGE DARTS
-        If gunMode = 1 OrElse gunMode = 2 Then
+        If gunMode = gunMode_Darts OrElse gunMode = gunMode_Rockets Then
             If bAimDown Then
                 Dim aVector As Vector3 = Game.CurrentCamera.Rotation
                 aVector.Y = targetHUDRotation
@@ -185,7 +185,7 @@ skipAnimArmReset:
         If timeShootSuperCannon > 0 Then timeShootSuperCannon -= intervalFix()
 
         ' The cannons and their aiming stance work only below speedSlow.
-        If gunMode = 0 AndAlso myRealSpeed < speedSlow Then
+        If gunMode = gunMode_Bullets AndAlso myRealSpeed < speedSlow Then
             '################ ONLY ON THE GROUND OR FLY AT LOW SPEED
             If bAimDown Then
                 '################ CHECK ANIM FIRST
@@ -344,7 +344,7 @@ skipAnimArmReset:
         End If
 
         '################ MANAGE REPULSOR / POWERSHOE
-        If gunMode = 3 OrElse gunMode = 4 Then
+        If gunMode = gunMode_RepHand OrElse gunMode = gunMode_RepChest Then
             '###### MANAGE SHOOT BEAM
             If bAimDown Then
                 ' The beam fires on the tick this countdown crosses zero. It then lasts 200, and
@@ -362,7 +362,7 @@ skipAnimArmReset:
                         If bSoundOK Then sndRepulsorBlast.Play()
 
                         '###### RAISE HEAT LEVEL
-                        If gunMode = 3 Then
+                        If gunMode = gunMode_RepHand Then
                             weaponHeat3 += 20
                         Else
                             weaponHeat4 += 35
@@ -405,11 +405,11 @@ skipAnimArmReset:
 
                 '###################### BEAM LAUNCH POSITION
                 Dim launchPosition As Vector3
-                If gunMode = 3 Then
+                If gunMode = gunMode_RepHand Then
                     ' Mode 3 fires from the same hand bone as the hand cannon; mode 4 fires from
                     ' 0.35 above the player's position.
                     launchPosition = player.Character.GetBonePosition(CType(1219, Bone))
-                ElseIf gunMode = 4 Then
+                ElseIf gunMode = gunMode_RepChest Then
                     launchPosition = player.Character.Position + (Vector3.WorldUp * 0.35F)
                 End If
 

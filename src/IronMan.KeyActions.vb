@@ -458,41 +458,41 @@ Partial Public Class IronMan
         End If
 
         If key = hkCannon Then
-            gunMode = 0
+            gunMode = gunMode_Bullets
         End If
         If key = hkDarts Then
-            gunMode = 1
+            gunMode = gunMode_Darts
         End If
         If key = hkRockets Then
-            gunMode = 2
+            gunMode = gunMode_Rockets
         End If
         If key = hkHandRep Then
-            gunMode = 3
+            gunMode = gunMode_RepHand
         End If
         If key = hkChestRep Then
-            gunMode = 4
+            gunMode = gunMode_RepChest
         End If
         ' gunMode stays in 0 to 4 and wraps: 4 plus one is 0, 0 minus one is 4. Forward steps
         ' clear dart targets; a backward step keeps them.
         If key = hkSwitchGun OrElse bDPadDown Then
             gunMode += 1
-            If gunMode > 4 Then
-                gunMode = 0
+            If gunMode > gunMode_RepChest Then
+                gunMode = gunMode_Bullets
             End If
             bDrawTargetOther = False
             targetsListDarts.Clear()
         End If
         If bDPadLeft Then
             gunMode -= 1
-            If gunMode < 0 Then
-                gunMode = 4
+            If gunMode < gunMode_Bullets Then
+                gunMode = gunMode_RepChest
             End If
 
         End If
         If bDPadRight Then
             gunMode += 1
-            If gunMode > 4 Then
-                gunMode = 0
+            If gunMode > gunMode_RepChest Then
+                gunMode = gunMode_Bullets
             End If
             bDrawTargetOther = False
             targetsListDarts.Clear()
@@ -531,11 +531,11 @@ jumpTo:
 
         ' A shot is allowed only if heat plus a margin stays under 100: 20 for darts, 10 for
         ' rockets. Darts at heat 79 pass (99); at 80 they do not.
-        If (weaponHeat1 + 20 < 100 AndAlso gunMode = 1) OrElse (weaponHeat2 + 10 < 100 AndAlso gunMode = 2) Then
+        If (weaponHeat1 + 20 < 100 AndAlso gunMode = gunMode_Darts) OrElse (weaponHeat2 + 10 < 100 AndAlso gunMode = gunMode_Rockets) Then
             If Me.bAttackDown OrElse key = hkShoot Then
                 If Not Exists(liftedCar) AndAlso Not Exists(grabbedPole) Then
                     indexCheckDartShoot = 0
-                    If gunMode = 2 AndAlso playerArmor.weaponSet = 0 Then 'rockets out from hand and rotate arms for shooting
+                    If gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = 0 Then 'rockets out from hand and rotate arms for shooting
                         timeWaitLaunchDarts = 100 '10 frames
                     End If
 
@@ -548,11 +548,11 @@ jumpTo:
             Dim time As Double
             ' Repulsor margins are 40 for hand and 55 for chest: the hand shot at heat 59 passes,
             ' at 60 it does not.
-            If (weaponHeat3 + 40 < 100 AndAlso gunMode = 3) OrElse (weaponHeat4 + 55 < 100 AndAlso gunMode = 4) Then
+            If (weaponHeat3 + 40 < 100 AndAlso gunMode = gunMode_RepHand) OrElse (weaponHeat4 + 55 < 100 AndAlso gunMode = gunMode_RepChest) Then
                 If Me.bAttackDown OrElse key = hkShoot Then
                     If Not Exists(liftedCar) AndAlso Not Exists(grabbedPole) Then
                         time = 0
-                        If gunMode = 3 Then
+                        If gunMode = gunMode_RepHand Then
                             If Not Player.Character.Animation.isPlaying(animSetPointArm, "dir_traffic_idle") Then
                                 Player.Character.Animation.Play(animSetPointArm, "dir_traffic_idle", 3.5, 32)
                                 timeWaitStartCannonShoot = 20
@@ -565,7 +565,7 @@ jumpTo:
 
                             repulsorDiameter = 40 'reduce effect space because beams enemy go down, shoot upper. New: very low because tricky 
                             repulsorChest = False
-                        ElseIf gunMode = 4 Then
+                        ElseIf gunMode = gunMode_RepChest Then
                             ' The brake animation is not started over the car lifting loop or over
                             ' itself.
                             If Not Player.Character.Animation.isPlaying(animSetLiftCars_loop, animLiftCar_Loop) AndAlso Not Player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") Then
