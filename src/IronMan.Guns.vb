@@ -118,7 +118,7 @@ Partial Public Class IronMan
                         timeKeeArmAnim = 400
                     End If
 
-                    If (gunMode = gunMode_Bullets AndAlso playerArmor.handCannon) OrElse (gunMode = gunMode_RepHand) OrElse (gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = 0) Then
+                    If (gunMode = gunMode_Bullets AndAlso playerArmor.handCannon) OrElse (gunMode = gunMode_RepHand) OrElse (gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = eWeaponSet.NONE) Then
                         If player.Character.Animation.isPlaying(animSetPointArm, "dir_traffic_idle") = False Then
                             player.Character.Animation.Play(animSetPointArm, "dir_traffic_idle", 3.5F, CType(32, AnimationFlags))
                             ' This delays the first hand-cannon shot while the arm rises.
@@ -206,7 +206,7 @@ skipAnimArmReset:
                     If weaponHeat0 + 8 < 100 Then
                         If timeShootCannon <= 0 Then
                             '###### BESTPOINT
-                            If playerArmor.weaponSet = 0 Then
+                            If playerArmor.weaponSet = eWeaponSet.NONE Then
                                 ' Time between shots is 20 for weapon set 0 and 10 otherwise.
                                 timeShootCannon = 20
                             Else

@@ -535,7 +535,7 @@ jumpTo:
             If Me.bAttackDown OrElse key = hkShoot Then
                 If Not Exists(liftedCar) AndAlso Not Exists(grabbedPole) Then
                     indexCheckDartShoot = 0
-                    If gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = 0 Then 'rockets out from hand and rotate arms for shooting
+                    If gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = eWeaponSet.NONE Then 'rockets out from hand and rotate arms for shooting
                         timeWaitLaunchDarts = 100 '10 frames
                     End If
 

@@ -81,7 +81,7 @@ Partial Public Class IronMan
                     If armor.handCannon OrElse armor.shoulderCannon Then
                         ' Set 0 uses a lower effect offset. Every other set uses the super cannon
                         ' offset.
-                        If armor.weaponSet = 0 Then
+                        If armor.weaponSet = eWeaponSet.NONE Then
                             GTA.Native.Function.Call(Of Integer)("trigger_PTFX_ON_ped", "muz_machine", p, -0.15, 0, 0.7, 0, 0, 90.0, 0.5)
                             GTA.Native.Function.Call(Of Integer)("trigger_PTFX_ON_ped", "wpn_bullet_trace", p, -0.15, 0, 0.7, -90.0 + rot.X, 0, 0, 1.0)
                         Else
