@@ -390,7 +390,7 @@ Partial Public Class IronMan
         End If
     End Sub
 
-    Private Sub switchFlight(Optional ByVal bExplosioResult As Boolean = False, Optional ByVal bWaterImpact As Boolean = False, Optional ByVal forceSafeLand As Boolean = False)
+    Private Sub switchFlight(Optional ByVal bExplosionResult As Boolean = False, Optional ByVal bWaterImpact As Boolean = False, Optional ByVal forceSafeLand As Boolean = False)
         If Not Exists(myFlyHabsNormal) Then Exit Sub
         ' A water impact skips the cooldown, health and vehicle checks so the player is always
         ' pulled out of flight.
@@ -497,7 +497,7 @@ Partial Public Class IronMan
                 ' reaction.
                 Player.Character.Velocity = tmpVel / 2 + Vector3.WorldUp
                 Player.Character.Euphoria.BodyBalance.Start(1000)
-            ElseIf Not bExplosioResult AndAlso Not forceSafeLand Then
+            ElseIf Not bExplosionResult AndAlso Not forceSafeLand Then
                 Player.Character.Velocity = tmpVel
                 ' The animation picked here decides the landing in playLandAnim: at or below
                 ' speedSlow it brakes, above speedFast it free-falls, in between it decelerates.

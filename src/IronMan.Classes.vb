@@ -82,7 +82,7 @@ Partial Public Class IronMan
         Public attachBone As Bone = CType(14752, Bone)
         Public attachRotation As Vector3 = Vector3.Zero
         Public diameterMulti As Double = 1
-        Public hiden As Boolean = False
+        Public hidden As Boolean = False
         Public attached As Boolean = False
 
         Public Sub attach(ByVal tped As Ped)
@@ -90,14 +90,14 @@ Partial Public Class IronMan
             If attached Then
                 Exit Sub
             End If
-            If hiden Then
+            If hidden Then
                 IronMan.OH.releaseObject(dart, True, False)
             End If
 
             'Stop flight ptfx
             stopPTFX(PTFXFlight)
 
-            'Ignore darst collisions with owner
+            'Ignore darts collisions with owner
             Native.Function.Call("SET_OBJECT_RECORDS_COLLISIONS", dart, False)
 
             'position in ped depends on weapon class
@@ -109,14 +109,14 @@ Partial Public Class IronMan
                 dart.AttachToPed(tped, CType(0, Bone), New Vector3(0.15F, 0.0F, 0.6F), attachRotation)
             End If
             dart.isOnFire = False
-            hiden = False
+            hidden = False
             attached = True
 
         End Sub
 
         Public Sub Hide()
-            'Hide and realease
-            If hiden Then
+            'Hide and release
+            If hidden Then
                 Exit Sub
             End If
             attached = False
@@ -128,7 +128,7 @@ Partial Public Class IronMan
             Native.Function.Call("SET_OBJECT_RECORDS_COLLISIONS", dart, False)
 
             OH.hideObject(dart, True)
-            hiden = True
+            hidden = True
         End Sub
     End Class
 
@@ -161,7 +161,7 @@ Partial Public Class IronMan
         Public timeReacting As Double = 0
         Public reactDir As Vector3
 
-        Public explosionEffectTIme As Double = 0
+        Public explosionEffectTime As Double = 0
         Public stuckTime As Double = 0
 
         Public moveForce As Double = 1

@@ -197,7 +197,7 @@ goodDirection:
                                         End If
                                     End If
                                     If pedIsSuperGuy Then
-                                        SuperGuy.explosionEffectTIme = 250
+                                        SuperGuy.explosionEffectTime = 250
                                         Exit For
                                     End If
                                 Next

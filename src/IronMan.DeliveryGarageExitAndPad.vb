@@ -163,8 +163,8 @@ Partial Public Class IronMan
     Private Sub controlKeyCheck()
         If XControl.usingController() = False Then Return
         ' Buttons are read only when a new controller packet arrives.
-        If Not lasPacketNumber = XControl.PacketNumber Then
-            lasPacketNumber = XControl.PacketNumber
+        If Not lastPacketNumber = XControl.PacketNumber Then
+            lastPacketNumber = XControl.PacketNumber
             If timeWaitCheckXKeys <= 0 Then
                 bDPadDown = XControl.isButtonDown(XControl.BUTTON_DPAD_DOWN, 0)
                 bDPadLeft = XControl.isButtonDown(XControl.BUTTON_DPAD_LEFT, 0)

@@ -108,7 +108,7 @@ Partial Public Class IronMan
             firstDraw(e, texHUDBottonIcon4_2)
             firstDraw(e, texHUDBottonIcon5)
             firstDraw(e, texHUDBottonIcon5_2)
-            firstDraw(e, texHUDHearthIndicator)
+            firstDraw(e, texHUDHeartIndicator)
             firstDraw(e, texHUDLeft)
             firstDraw(e, texHUDLEFT_FlightMode)
             firstDraw(e, texHUDLEFT_MissileAlarm)

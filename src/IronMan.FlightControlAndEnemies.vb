@@ -152,15 +152,15 @@ Partial Public Class IronMan
         'walk length
 
         If bMoveLDown Then
-            ptfxRrightHandSize = 1.5
+            ptfxRightHandSize = 1.5
             ptfxLeftHandSize = 1.0
         Else
             If bMoveRDown Then
                 ptfxLeftHandSize = 1.5
-                ptfxRrightHandSize = 1.0
+                ptfxRightHandSize = 1.0
             Else
                 ptfxLeftHandSize = 1.0
-                ptfxRrightHandSize = 1.0
+                ptfxRightHandSize = 1.0
             End If
         End If
 
@@ -173,7 +173,7 @@ Partial Public Class IronMan
             ' This runs after the strafe sizing, so without forward input both hands end at 1.5
             ' whichever strafe key is held.
             ptfxLeftHandSize = 1.5
-            ptfxRrightHandSize = 1.5
+            ptfxRightHandSize = 1.5
             ptfxBootSize = 1.0
         End If
 
@@ -215,7 +215,7 @@ Partial Public Class IronMan
                     End If
                 End If
 
-                Dim hasVehicule As Boolean
+                Dim hasVehicle As Boolean
 
                 For Each p In GTA.World.GetPeds(Player.Character.Position, 200)
                     If Exists(p) AndAlso (p.Health > 0) AndAlso (wantedLevel > 0) AndAlso (p.PedType = CType(2, PedType)) Then
@@ -233,7 +233,7 @@ Partial Public Class IronMan
                         End If
 
 
-                        hasVehicule = (Exists(p.CurrentVehicle) AndAlso p.CurrentVehicle.Model.isHelicopter AndAlso (p.CurrentVehicle.GetPedOnSeat(CType(1, VehicleSeat)) = p))
+                        hasVehicle = (Exists(p.CurrentVehicle) AndAlso p.CurrentVehicle.Model.isHelicopter AndAlso (p.CurrentVehicle.GetPedOnSeat(CType(1, VehicleSeat)) = p))
 
                         tmpTEnemyBlip = New TEnemyBlip
                         tmpTEnemyBlip.p = p
@@ -245,7 +245,7 @@ Partial Public Class IronMan
                         tmpTEnemyBlip.blip.Display = CType(2, BlipDisplay)
                         TEnemyBlipList.Add(tmpTEnemyBlip)
 
-                        If (hasVehicule) Then
+                        If (hasVehicle) Then
 
                             'create T Superguy
                             exist = False

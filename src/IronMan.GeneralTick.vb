@@ -884,7 +884,7 @@ Partial Public Class IronMan
             End If
         End If
 
-        If flying AndAlso explosionEffectTIme <= 0 Then
+        If flying AndAlso explosionEffectTime <= 0 Then
 
             If (Player.Character.CurrentVehicle = myFlyHabs) Then
 
@@ -946,7 +946,7 @@ Partial Public Class IronMan
                     If playerArmor.bHandThrusters Then
                         If (Not Player.Character.Animation.isPlaying(animSetPointArm, "dir_traffic_idle")) AndAlso (Not Exists(liftedCar)) Then
                             Native.Function.Call(Of Integer)("trigger_PTFX_ON_PED_BONE", "muz_smg", Player.Character, 0, 0, 0.0, 0.0, 0.0, 90.0, 1219, 0.2 * ptfxLeftHandSize)
-                            Native.Function.Call(Of Integer)("trigger_PTFX_ON_PED_BONE", "muz_smg", Player.Character, 0, 0, 0.0, 0.0, 0.0, 90.0, 1232, 0.2 * ptfxRrightHandSize)
+                            Native.Function.Call(Of Integer)("trigger_PTFX_ON_PED_BONE", "muz_smg", Player.Character, 0, 0, 0.0, 0.0, 0.0, 90.0, 1232, 0.2 * ptfxRightHandSize)
                         End If
 
                     End If
@@ -1099,17 +1099,17 @@ Partial Public Class IronMan
 
         End If 'flying
 
-        If explosionEffectTIme > 0 Then
-            explosionEffectTIme -= intervalFix()
+        If explosionEffectTime > 0 Then
+            explosionEffectTime -= intervalFix()
 
             If (Not Player.Character.isRagdoll) Then
                 ' The effect ends as soon as the player is not ragdolled.
-                explosionEffectTIme = 0
+                explosionEffectTime = 0
             End If
 
             ' If the ragdoll ends more than 5 m above the ground while not flying, switchFlight is
             ' called.
-            If explosionEffectTIme <= 0 AndAlso Not flying AndAlso World.GetGroundPosition(Player.Character.Position, GroundType.Highest).DistanceTo(Player.Character.Position) > 5 Then
+            If explosionEffectTime <= 0 AndAlso Not flying AndAlso World.GetGroundPosition(Player.Character.Position, GroundType.Highest).DistanceTo(Player.Character.Position) > 5 Then
                 switchFlight(False, False, False)
             End If
 
@@ -1134,7 +1134,7 @@ Partial Public Class IronMan
                 End If
 
 
-                If timeWaitSearchAutoAImPed <= 0 AndAlso stickAmount > 0.1 Then
+                If timeWaitSearchAutoAimPed <= 0 AndAlso stickAmount > 0.1 Then
                     'smart lock npc aim
                     AutoAimedPed = Nothing
                     Dim direction As Vector3
@@ -1161,16 +1161,16 @@ Partial Public Class IronMan
                             If candidatePed.Position.DistanceTo(aimPoint) < 2 Then
                                 lastAutoAimedPed = candidatePed
                                 AutoAimedPed = candidatePed
-                                timeWaitSearchAutoAImPed = 100
+                                timeWaitSearchAutoAimPed = 100
                                 Exit For
                             End If
                         End If
                     Next
 
-                    ' timeWaitSearchAutoAImPed is set to exactly 100 only when a ped was just
+                    ' timeWaitSearchAutoAimPed is set to exactly 100 only when a ped was just
                     ' found, so this check depends on that value. The second pass widens the
                     ' tolerance from 2 m to 3 m.
-                    If timeWaitSearchAutoAImPed <> 100 Then
+                    If timeWaitSearchAutoAimPed <> 100 Then
                         For Each candidatePed As Ped In autoAimPedList
                             If Exists(candidatePed) AndAlso candidatePed.Health > 0 AndAlso candidatePed <> Player.Character AndAlso candidatePed <> lastAutoAimedPed AndAlso candidatePed.isOnScreen Then
                                 pedDistance = candidatePed.Position.DistanceTo(Game.CurrentCamera.Position)
@@ -1178,7 +1178,7 @@ Partial Public Class IronMan
                                 If candidatePed.Position.DistanceTo(aimPoint) < 3 Then
                                     lastAutoAimedPed = candidatePed
                                     AutoAimedPed = candidatePed
-                                    timeWaitSearchAutoAImPed = 100
+                                    timeWaitSearchAutoAimPed = 100
                                     Exit For
                                 End If
                             End If
@@ -1188,7 +1188,7 @@ Partial Public Class IronMan
                     ' If neither pass found a ped, the last choice is forgotten so it can be
                     ' picked again. Otherwise it stays excluded, and the next search moves on to
                     ' another ped.
-                    If timeWaitSearchAutoAImPed <> 100 Then
+                    If timeWaitSearchAutoAimPed <> 100 Then
                         lastAutoAimedPed = Nothing
                     End If
 
@@ -1210,8 +1210,8 @@ Partial Public Class IronMan
             AutoAimedPed = Nothing
         End If
 
-        If timeWaitSearchAutoAImPed > 0 Then
-            timeWaitSearchAutoAImPed -= intervalFix()
+        If timeWaitSearchAutoAimPed > 0 Then
+            timeWaitSearchAutoAimPed -= intervalFix()
         End If
 
         'handles the camera movement and position
@@ -1378,7 +1378,7 @@ Partial Public Class IronMan
 
             'camLastXMove controls the ammount of time that the player has been moving the X axies
             'we use the mouse and the xcontrol stick
-            If Game.Mouse.Movement.X <> 0 OrElse XControl.leftSitck_x.Value <> 0 Then
+            If Game.Mouse.Movement.X <> 0 OrElse XControl.leftStick_x.Value <> 0 Then
                 camLastXMove = 300
             ElseIf camLastXMove > 0 Then
                 camLastXMove -= intervalFix()

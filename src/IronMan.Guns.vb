@@ -113,9 +113,9 @@ Partial Public Class IronMan
                 ' myRealSpeed with a strict <.
                 If bAttackDown AndAlso myFlyHabs.Speed <= speedSlow Then
                     If gunMode <> gunMode_RepHand Then
-                        timeKeeArmAnim = 200
+                        timeKeepArmAnim = 200
                     Else
-                        timeKeeArmAnim = 400
+                        timeKeepArmAnim = 400
                     End If
 
                     If (gunMode = gunMode_Bullets AndAlso playerArmor.handCannon) OrElse (gunMode = gunMode_RepHand) OrElse (gunMode = gunMode_Rockets AndAlso playerArmor.weaponSet = eWeaponSet.NONE) Then
@@ -136,8 +136,8 @@ Partial Public Class IronMan
 
         ' After the hold runs out, the pointing pose is cleared. On foot this is done with an
         ' empty animation name; in flight the pose switches to the brake animation.
-        If timeKeeArmAnim > 0 Then
-            timeKeeArmAnim -= intervalFix()
+        If timeKeepArmAnim > 0 Then
+            timeKeepArmAnim -= intervalFix()
         Else
             If player.Character.Animation.isPlaying(animSetPointArm, "dir_traffic_idle") Then
                 If flying = False Then

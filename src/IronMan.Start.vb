@@ -156,7 +156,7 @@ Partial Public Class IronMan
             texNumbers.Add(New TTexNumber(".\scripts\Iron Man files\Numbers\" & i & ".png"))
         Next
         Try
-            texHUDHearthIndicator = New Texture(File.ReadAllBytes(".\scripts\Iron Man files\HeartIndicator.png"))
+            texHUDHeartIndicator = New Texture(File.ReadAllBytes(".\scripts\Iron Man files\HeartIndicator.png"))
         Catch
         End Try
 
@@ -213,7 +213,7 @@ Partial Public Class IronMan
         camZAttach = 0.5
         ptfxBootSize = 1
         ptfxLeftHandSize = 1
-        ptfxRrightHandSize = 1
+        ptfxRightHandSize = 1
         timeNotAimDown = Now
 
         AddHandler Tick, AddressOf general_tick

@@ -62,9 +62,9 @@ Partial Public Class IronMan
                             If Not .p.isRagdoll Then
                                 ' After an explosion hit, movement is skipped until the timer runs
                                 ' out. Only then is ragdoll blocked again.
-                                If .explosionEffectTIme > 0 Then
-                                    .explosionEffectTIme -= intervalFix()
-                                    If .explosionEffectTIme <= 0 Then
+                                If .explosionEffectTime > 0 Then
+                                    .explosionEffectTime -= intervalFix()
+                                    If .explosionEffectTime <= 0 Then
                                         .p.PreventRagdoll = True
                                     End If
                                     Continue For
@@ -460,7 +460,7 @@ Partial Public Class IronMan
                                                         ' for 2000 ms, or for 1000 ms on foot. The warning
                                                         ' delay is 200 to 399, because the upper bound of
                                                         ' Next is exclusive.
-                                                        explosionEffectTIme = 500
+                                                        explosionEffectTime = 500
                                                         If flying Then
                                                             switchFlight(True, False, False)
                                                             .targetPed.Euphoria.BodyBalance.Start(2000)
@@ -476,7 +476,7 @@ Partial Public Class IronMan
                                                         If j.p = targetPed Then
                                                             ' Guys hit this way skip their movement for 250 ms,
                                                             ' and then ragdoll is blocked again.
-                                                            j.explosionEffectTIme = 250
+                                                            j.explosionEffectTime = 250
                                                         End If
                                                     Next
                                                     targetPed.ForceRagdoll(5000, False)

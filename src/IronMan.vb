@@ -110,7 +110,7 @@ Partial Public Class IronMan
     Private timeFalling As Double
     Private playerLandVel As GTA.Vector3
     Private timeLandAnim As Double
-    Private inAIrTime As Double
+    Private inAirTime As Double
     Private PTFXDamage As Integer
     Private lastHealth As Short
     Private healthAux As Double
@@ -167,7 +167,7 @@ Partial Public Class IronMan
 
 
     'textures
-    Private texHUDHearthIndicator As GTA.Texture
+    Private texHUDHeartIndicator As GTA.Texture
 
     Private bMissileAlarm As Boolean
     Private hudRotation As Double
@@ -209,7 +209,7 @@ Partial Public Class IronMan
     Const gunMode_RepChest As Short = 4
     Private WeaponSelectTime As Double
     Private bShowingWeaponSelector As Boolean
-    Private timeKeeArmAnim As Double
+    Private timeKeepArmAnim As Double
     Private weaponHeat0, weaponHeat1, weaponHeat2, weaponHeat3, weaponHeat4 As Double
     Private bBlinkWeaponHeat As Boolean
     Private timeWaitStartCannonShoot As Double
@@ -239,7 +239,7 @@ Partial Public Class IronMan
     Private PTFX_SmokeLB As Integer
     Private ptfxBootSize As Double
     Private ptfxLeftHandSize As Double
-    Private ptfxRrightHandSize As Double
+    Private ptfxRightHandSize As Double
     Private IDsndJets1 As Integer
     Private jetSoundAux As GTA.Object
     Private jetSoundDistance As Double
@@ -247,14 +247,14 @@ Partial Public Class IronMan
 
     Private XControl As XControls
 
-    Private lasPacketNumber As Long
+    Private lastPacketNumber As Long
     Private timeWaitCheckXKeys As Double
 
     Private lastAutoAimedPed As GTA.Ped
     Private AutoAimedPed As GTA.Ped
     Private autoAimPedList() As GTA.Ped
     Private timeCheckAutoAimPed As Double
-    Private timeWaitSearchAutoAImPed As Double
+    Private timeWaitSearchAutoAimPed As Double
     Private camFixAutoAimRot As GTA.Vector3
     Private bFixCamRotation As Boolean
 
@@ -285,7 +285,7 @@ Partial Public Class IronMan
     Private TSuperGuyList, TSuperGuyExplodeList As List(Of TSuperGuy)
     'rocket
     Private freeRocketList As List(Of GTA.Object)
-    Private explosionEffectTIme As Double
+    Private explosionEffectTime As Double
     Private sndBeep As System.Media.SoundPlayer
     Private timeWaitBeep As Double
     Private sndTargetSet As System.Media.SoundPlayer

@@ -5,8 +5,8 @@ Imports System.Windows.Forms
 ''' by UpdateAnalogueSticksData.
 ''' </summary>
 Public Class XControls
-    Public leftSitck_x As GTA.Native.Pointer
-    Public leftSitck_y As GTA.Native.Pointer
+    Public leftStick_x As GTA.Native.Pointer
+    Public leftStick_y As GTA.Native.Pointer
     Public rightStick_x As GTA.Native.Pointer
     Public rightStick_y As GTA.Native.Pointer
 
@@ -30,12 +30,12 @@ Public Class XControls
 
     Public Sub New()
         ' Zeroed so a read before the first update gives 0.
-        leftSitck_x = New GTA.Native.Pointer(GetType(Integer))
-        leftSitck_y = New GTA.Native.Pointer(GetType(Integer))
+        leftStick_x = New GTA.Native.Pointer(GetType(Integer))
+        leftStick_y = New GTA.Native.Pointer(GetType(Integer))
         rightStick_x = New GTA.Native.Pointer(GetType(Integer))
         rightStick_y = New GTA.Native.Pointer(GetType(Integer))
-        leftSitck_x.SetValue(0)
-        leftSitck_y.SetValue(0)
+        leftStick_x.SetValue(0)
+        leftStick_y.SetValue(0)
         rightStick_x.SetValue(0)
         rightStick_y.SetValue(0)
         ' Starting at 1 lets sticks update before any button query.
@@ -47,7 +47,7 @@ Public Class XControls
     Public Sub UpdateAnalogueSticksData(Optional control_number As Short = 0)
         ' Without a controller, or while PacketNumber is 0, the pointers keep their last values.
         If usingController() AndAlso PacketNumber > 0 Then
-            GTA.Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", control_number, leftSitck_x, leftSitck_y, rightStick_x, rightStick_y)
+            GTA.Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", control_number, leftStick_x, leftStick_y, rightStick_x, rightStick_y)
         End If
     End Sub
     Public Function isButtonDown(button As Short, Optional control_number As Short = 0) As Boolean
