@@ -4,7 +4,7 @@ Imports GTA.Native
 Partial Public Class IronMan
     Inherits Script
 
-    ' 超人们
+    ' Super guys
     Private Sub superGuyTick()
         Dim hasEnemySound As Boolean = False
         Dim hasEnemy As Boolean = False
@@ -25,7 +25,6 @@ Partial Public Class IronMan
                         Continue For
                     End If
                     If .p.Health > 0 Then
-                        '原版
                         If Not Exists(.heli) Then
                             stopPTFX(.ptfxL)
                             stopPTFX(.ptfxR)
