@@ -7,19 +7,19 @@ Public Class ArmorTests
     <Fact>
     Public Sub AnArmorIsEquippedAndTheLastRowGivesBackModelClothesAndAmmo()
         Dim host = GameHost.Started()
-        GTA.Native.Function.Call("SET_CHAR_COMPONENT_VARIATION", host.Me1, 3, 5, 1)
-        host.Me1.Weapons(Weapon.Handgun_Glock).Ammo = 50
+        GTA.Native.Function.Call("SET_CHAR_COMPONENT_VARIATION", host.Character, 3, 5, 1)
+        host.Character.Weapons(Weapon.Handgun_Glock).Ammo = 50
         host.Equip(MarkIII)
-        Assert.Equal("im_mark3", host.Me1.Model.Name)
-        Assert.Equal(1000, host.Me1.Health)
-        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Me1, 1))
+        Assert.Equal("im_mark3", host.Character.Model.Name)
+        Assert.Equal(1000, host.Character.Health)
+        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Character, 1))
         Assert.Equal(10, host.ObjectsOf("cj_dart_6").Count)
         host.Equip(Unequip)
-        Assert.Equal("player", host.Me1.Model.Name)
-        Assert.Equal(100, host.Me1.Health)
-        Assert.Equal(5, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Me1, 3))
-        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_TEXTURE_VARIATION", host.Me1, 3))
-        Assert.Equal(50, host.Me1.Weapons(Weapon.Handgun_Glock).Ammo)
+        Assert.Equal("player", host.Character.Model.Name)
+        Assert.Equal(100, host.Character.Health)
+        Assert.Equal(5, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Character, 3))
+        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_TEXTURE_VARIATION", host.Character, 3))
+        Assert.Equal(50, host.Character.Weapons(Weapon.Handgun_Glock).Ammo)
     End Sub
 
     Private Shared Function OptionsMenu(host As GameHost) As String
@@ -51,7 +51,7 @@ Public Class ArmorTests
         host.Equip(MarkIII)
         OptionsMenu(host)
         host.Run("pos 16 56 232", "tick", "key E", "tick 5")
-        Assert.Equal("player", host.Me1.Model.Name)
+        Assert.Equal("player", host.Character.Model.Name)
         Assert.DoesNotContain("error", host.Run("key Add", "key Subtract", "tick"))
     End Sub
 
@@ -69,16 +69,16 @@ Public Class ArmorTests
         Dim host = GameHost.Started("[general]" & vbLf & "bUseArmorDelivery=1" & vbLf)
         host.Run("mouse 0 -1")
         host.Equip(MarkIII)
-        Assert.Equal("player", host.Me1.Model.Name)
+        Assert.Equal("player", host.Character.Model.Name)
         Dim armorCase As GTA.Object = host.ObjectsOf("cj_case_1").Single()
         For i As Integer = 1 To 1000
             If Not armorCase.isAttachedSomewhere AndAlso armorCase.Position.Z = 0 Then Exit For
             host.Run("tick")
         Next
         Assert.False(armorCase.isAttachedSomewhere)
-        host.Me1.Position = armorCase.Position
+        host.Character.Position = armorCase.Position
         host.Run("tick")
-        Assert.Equal("im_mark3", host.Me1.Model.Name)
+        Assert.Equal("im_mark3", host.Character.Model.Name)
     End Sub
 
     <Fact>
@@ -86,6 +86,6 @@ Public Class ArmorTests
         Dim host = GameHost.Started("[general]" & vbLf & "bUseArmorDelivery=1" & vbLf)
         Assert.Contains("Press enter to skip delivery...", host.Equip(MarkIII))
         host.Run("hold Enter", "tick 25", "release Enter")
-        Assert.Equal("im_mark3", host.Me1.Model.Name)
+        Assert.Equal("im_mark3", host.Character.Model.Name)
     End Sub
 End Class

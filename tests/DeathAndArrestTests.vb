@@ -9,14 +9,14 @@ Public Class DeathAndArrestTests
         Dim host = GameHost.Started()
         host.Equip(2)
         host.Run(Spot, "tick")
-        host.Me1.Health = 0
+        host.Character.Health = 0
         For i As Integer = 1 To 200
-            If host.Me1.Position.DistanceTo(New Vector3(-420, 310, 5)) < 0.1 Then Exit For
+            If host.Character.Position.DistanceTo(New Vector3(-420, 310, 5)) < 0.1 Then Exit For
             host.Run("tick")
         Next
-        Assert.Equal(New Vector3(-420, 310, 5), host.Me1.Position)
+        Assert.Equal(New Vector3(-420, 310, 5), host.Character.Position)
         host.Run("tick 2")
-        Assert.Equal(1000, host.Me1.Health)
+        Assert.Equal(1000, host.Character.Health)
     End Sub
 
     <Fact>
@@ -24,7 +24,7 @@ Public Class DeathAndArrestTests
         Dim host = GameHost.Started()
         host.Equip(2)
         host.Run(Spot, "tick", "pos -700 800 6", "arrest", "tick 80")
-        Assert.Equal(New Vector3(-790, 880, 6), host.Me1.Position)
-        Assert.Equal(1000, host.Me1.Health)
+        Assert.Equal(New Vector3(-790, 880, 6), host.Character.Position)
+        Assert.Equal(1000, host.Character.Health)
     End Sub
 End Class

@@ -49,7 +49,7 @@ Public Class GameHost
         Return printed
     End Function
 
-    Public ReadOnly Property Me1 As Ped
+    Public ReadOnly Property Character As Ped
         Get
             Return Engine.Player.Character
         End Get

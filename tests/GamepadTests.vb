@@ -14,9 +14,9 @@ Public Class GamepadTests
     Public Sub TheDPadMovesThroughTheTower()
         Dim host = GameHost.Started()
         host.Run("pad on", "pos 60 40 1", "tick", "pad DPAD_RIGHT on", "tick", "pad DPAD_RIGHT off")
-        Assert.Equal(New GTA.Vector3(24, 56, 222), host.Me1.Position)
+        Assert.Equal(New GTA.Vector3(24, 56, 222), host.Character.Position)
         host.Run("tick 6", "pad DPAD_LEFT on", "tick", "pad DPAD_LEFT off")
-        Assert.Equal(New GTA.Vector3(42, 56, 222), host.Me1.Position)
+        Assert.Equal(New GTA.Vector3(42, 56, 222), host.Character.Position)
     End Sub
 
     <Fact>
@@ -46,7 +46,7 @@ Public Class GamepadTests
         host.Run("spawn ped m_y_street_01 8 20 1", "pad on", "pad TRIGGER_LEFT on", "tick 5")
         Dim ped As GTA.Ped = host.Engine.Peds.Last()
         host.Run("stick 0 0 20 0", "tick 3", "stick 0 0 0 0", "tick 10")
-        Dim toPed As Single = GTA.Helper.DirectionToHeading(ped.Position - host.Me1.Position)
-        Assert.True(Math.Abs(host.Me1.Heading - toPed) < 10, host.Me1.Heading & " vs " & toPed)
+        Dim toPed As Single = GTA.Helper.DirectionToHeading(ped.Position - host.Character.Position)
+        Assert.True(Math.Abs(host.Character.Heading - toPed) < 10, host.Character.Heading & " vs " & toPed)
     End Sub
 End Class

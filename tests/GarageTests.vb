@@ -13,7 +13,7 @@ Public Class GarageTests
         DriveIn(host, "comet")
         Dim car As Vehicle = host.Engine.Vehicles.Last()
         Assert.Equal(New Vector3(38, 47, 222), car.Position)
-        Assert.Null(host.Me1.CurrentVehicle)
+        Assert.Null(host.Character.CurrentVehicle)
         Assert.Contains("towerGarage_Car_model_0=comet", host.SettingsText())
         Dim again = GameHost.Started(again:=host.Folder)
         Dim parked As Vehicle = again.Engine.Vehicles.Single(Function(v) v.Model.Name = "comet")
@@ -30,6 +30,6 @@ Public Class GarageTests
         Dim full As String = "[tower_garage]" & vbLf & String.Concat(Enumerable.Range(0, 6).Select(Function(i) "towerGarage_Car_model_" & i & "=comet" & vbLf))
         host = GameHost.Started(full)
         Assert.Contains("The garage is full.", DriveIn(host, "sultan"))
-        Assert.NotNull(host.Me1.CurrentVehicle)
+        Assert.NotNull(host.Character.CurrentVehicle)
     End Sub
 End Class

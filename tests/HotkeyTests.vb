@@ -8,7 +8,7 @@ Public Class HotkeyTests
         host.Engine.Player.WantedLevel = 3
         host.Run("key F6", "key F7", "tick")
         Assert.Equal(0, host.Engine.Player.WantedLevel)
-        Assert.All(host.Me1.Proofs, Sub(p) Assert.True(p))
+        Assert.All(host.Character.Proofs, Sub(p) Assert.True(p))
         host.Run("key F11", "tick", "key F12", "tick")
         Dim models = host.Engine.Peds.Select(Function(p) p.Model.Name).ToList()
         Assert.Contains("im_mark2", models)
@@ -21,16 +21,16 @@ Public Class HotkeyTests
         Dim host = GameHost.Started()
         host.Equip(1)
         host.Equip(2)
-        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Me1, 0))
+        Assert.Equal(1, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Character, 0))
         host.Run("key M")
-        Assert.Equal(2, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Me1, 0))
+        Assert.Equal(2, host.Native(Of Integer)("GET_CHAR_DRAWABLE_VARIATION", host.Character, 0))
         host.Run("key L", "tick")
-        Assert.Equal("im_mark2", host.Me1.Model.Name)
+        Assert.Equal("im_mark2", host.Character.Model.Name)
         host.Run("key V", "tick")
-        Assert.False(host.Me1.Visible)
+        Assert.False(host.Character.Visible)
         Assert.NotNull(host.Engine.ActiveCamera)
         host.Run("key V", "tick")
-        Assert.True(host.Me1.Visible)
+        Assert.True(host.Character.Visible)
     End Sub
 
     <Fact>

@@ -44,7 +44,7 @@ Public Class HudTests
         Dim host = GameHost.Started()
         host.Equip(2)
         Assert.True(Has(host, "HUD 1\HUD.png", "137.14 592.46 251.66 222.86 0 #FFFFFFFF"))
-        host.Me1.Health = 300
+        host.Character.Health = 300
         Assert.True(Has(host, "HUD 1\HUD.png", "137.14 592.46 251.66 222.86 0 #FFFF0000"))
     End Sub
 End Class

@@ -23,7 +23,7 @@ Public Class MeleeAndGrabTests
         Assert.True(car.isAttachedSomewhere)
         host.Run("spawn ped m_y_street_01 -10 20 1", "hold Aim", "tick 10")
         Dim ped As Ped = host.Engine.Peds.Last()
-        host.Me1.Heading = Helper.DirectionToHeading(ped.Position - host.Me1.Position)
+        host.Character.Heading = Helper.DirectionToHeading(ped.Position - host.Character.Position)
         host.Run("tick 5", "hold Attack", "tick 2", "release Attack", "release Aim")
         Assert.False(car.isAttachedSomewhere)
         Dim towardPed As Vector3 = Vector3.Normalize(ped.Position - car.Position)

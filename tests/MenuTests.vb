@@ -29,7 +29,7 @@ Public Class MenuTests
         Dim menu As String = host.Run("frame")
         Assert.Contains("Invincible Iron Man: On", menu)
         Assert.Contains("Never wanted mode: On", menu)
-        Assert.All(host.Me1.Proofs, Sub(p) Assert.True(p))
+        Assert.All(host.Character.Proofs, Sub(p) Assert.True(p))
         host.Run("key Down", "key Down", "key Down", "key Down", "key Enter", "key Down", "key Enter", "key Down", "key Down", "key Enter")
         menu = host.Run("frame")
         Assert.Contains("Flight collision: False", menu)
@@ -45,7 +45,7 @@ Public Class MenuTests
     Public Sub UpFromTheFirstRowWrapsToTheWarpToTheTower()
         Dim host = GameHost.Started()
         host.Run("key F9", "key Up", "key Enter", "tick")
-        Assert.Equal(New Vector3(34, 54, 222), host.Me1.Position)
+        Assert.Equal(New Vector3(34, 54, 222), host.Character.Position)
         Assert.DoesNotContain("Armors", host.Run("frame"))
     End Sub
 

@@ -11,7 +11,7 @@ Public Class SuperGuyTests
         host.Equip(2)
         host.Run("key F12", "tick")
         Dim enemy As Ped = Drones(host).Single()
-        Assert.True(enemy.Position.DistanceTo(host.Me1.Position) > 100)
+        Assert.True(enemy.Position.DistanceTo(host.Character.Position) > 100)
         enemy.Position = New Vector3(0, 40, 1)
         host.Run("tick 40")
         Assert.Contains(host.Engine.NativeLog, Function(l) l.StartsWith("FIRE_SINGLE_BULLET(") AndAlso l.EndsWith(", 50)"))

@@ -18,15 +18,15 @@ Public Class TowerTests
         Dim host = GameHost.Started()
         Assert.Contains("Press E to enter the Stark Tower.", host.Run("pos 60 40 1", "tick 6"))
         host.Run("key E")
-        Assert.Equal(New Vector3(24, 56, 222), host.Me1.Position)
+        Assert.Equal(New Vector3(24, 56, 222), host.Character.Position)
         host.Run("key G")
-        Assert.Equal(New Vector3(42, 56, 222), host.Me1.Position)
+        Assert.Equal(New Vector3(42, 56, 222), host.Character.Position)
         host.Run("pos 44 50 222", "key E")
-        Assert.Equal(New Vector3(70, 56, 1), host.Me1.Position)
+        Assert.Equal(New Vector3(70, 56, 1), host.Character.Position)
         host.Run("key T")
-        Assert.Equal(New Vector3(24, 56, 222), host.Me1.Position)
+        Assert.Equal(New Vector3(24, 56, 222), host.Character.Position)
         host.Run("pos 30 62 222", "key E")
-        Assert.Equal(New Vector3(14, 66, 232), host.Me1.Position)
+        Assert.Equal(New Vector3(14, 66, 232), host.Character.Position)
     End Sub
 
     <Fact>
@@ -39,7 +39,7 @@ Public Class TowerTests
         Assert.NotNull(host.Engine.ActiveCamera)
         Assert.Contains("Mark III", host.Run("key Right", "tick 2"))
         host.Run("key E", "tick")
-        Assert.Equal("im_mark3", host.Me1.Model.Name)
+        Assert.Equal("im_mark3", host.Character.Model.Name)
         Assert.Null(host.Engine.ActiveCamera)
         host.Run("key E", "tick", "key C", "tick")
         Assert.DoesNotContain("A.I.M. - Armor selector", host.Run("frame"))
@@ -51,10 +51,10 @@ Public Class TowerTests
         Dim host = GameHost.Started()
         Assert.Contains("Press E to change to armor Mark III", host.Run("pos 7.3 59.5 232", "tick 6"))
         host.Run("key E", "tick")
-        Assert.Equal("im_mark3", host.Me1.Model.Name)
+        Assert.Equal("im_mark3", host.Character.Model.Name)
         Assert.True(host.Engine.Checkpoints.Single().Visible)
         host.Run("pos 16 56 232", "tick 6", "key E", "tick")
-        Assert.Equal("player", host.Me1.Model.Name)
+        Assert.Equal("player", host.Character.Model.Name)
         Assert.False(host.Engine.Checkpoints.Single().Visible)
     End Sub
 
@@ -64,6 +64,6 @@ Public Class TowerTests
         Assert.Contains("Press E to save your game.", host.Run("pos 34 52 222", "tick 6"))
         host.Run("key E")
         Assert.Contains("ACTIVATE_SAVE_MENU()", host.Engine.NativeLog)
-        Assert.Equal(New Vector3(34, 54, 222), host.Me1.Position)
+        Assert.Equal(New Vector3(34, 54, 222), host.Character.Position)
     End Sub
 End Class
