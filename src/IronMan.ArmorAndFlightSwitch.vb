@@ -131,16 +131,14 @@ Partial Public Class IronMan
                 If bCreateItens Then createPed(pilotDeliveryModel, bestCreationPos(), pilotDelivery, 50)
             End If
             If Exists(pilotDelivery) Then
-                If Exists(pilotDelivery) Then
-                    If Not Exists(armorCase) Then
-                        If bCreateItens Then createObject(armorCase, armorCaseModel, bestCreationPos(), Vector3.Zero, False)
-                    End If
-                    If Exists(armorCase) AndAlso ArmorDeliveryStatus < 2 Then
-                        ' The case rides 2 units in front of the helicopter.
-                        armorCase.AttachToVehicle(heliDelivery, Vector3.RelativeFront * 2.0F, Vector3.Zero)
-                        heliDelivery.MakeProofTo(False, False, False, True, True)
-                        pilotDelivery.WarpIntoVehicle(heliDelivery, VehicleSeat.Driver)
-                    End If
+                If Not Exists(armorCase) Then
+                    If bCreateItens Then createObject(armorCase, armorCaseModel, bestCreationPos(), Vector3.Zero, False)
+                End If
+                If Exists(armorCase) AndAlso ArmorDeliveryStatus < 2 Then
+                    ' The case rides 2 units in front of the helicopter.
+                    armorCase.AttachToVehicle(heliDelivery, Vector3.RelativeFront * 2.0F, Vector3.Zero)
+                    heliDelivery.MakeProofTo(False, False, False, True, True)
+                    pilotDelivery.WarpIntoVehicle(heliDelivery, VehicleSeat.Driver)
                 End If
             End If
         End If

@@ -104,7 +104,7 @@ Partial Public Class IronMan
         Dim oldRot As Double
 
         If item = 0 OrElse item = 1 Then
-            If ((CType(XControl.rightStick_y, GTA.Native.Parameter).Value <> 0) OrElse Game.Mouse.Movement.Y <> 0) Then
+            If ((XControl.rightStick_y.Value <> 0) OrElse Game.Mouse.Movement.Y <> 0) Then
                 oldRot = rot.X
                 ' Closes half the pitch gap per call: pitch 10 with camera 30 gives 20. While
                 ' landing, pitch may not decrease.

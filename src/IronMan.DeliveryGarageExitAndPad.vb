@@ -127,7 +127,7 @@ Partial Public Class IronMan
                     towerGarage_Car(i) = Nothing
                     ' The model name "none" marks the slot as empty in the saved settings.
                     towerGarage_Car_model(i) = "none"
-                    Settings.SetValue("towerGarage_Car_model_" & CInt(i), "tower_garage", towerGarage_Car_model(i))
+                    Settings.SetValue("towerGarage_Car_model_" & i, "tower_garage", towerGarage_Car_model(i))
                     Settings.Save()
                     Wait(500)
                 Catch

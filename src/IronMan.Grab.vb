@@ -122,7 +122,7 @@ Partial Public Class IronMan
         End If
 
         ' Grabbing is disabled while flying.
-        Dim grabPressed As Boolean = Not flying AndAlso (Game.isKeyPressed(CType(hkGrab, Keys)) OrElse XControl.isButtonDown(XControl.BUTTON_B, 0))
+        Dim grabPressed As Boolean = Not flying AndAlso (Game.isKeyPressed(hkGrab) OrElse XControl.isButtonDown(XControl.BUTTON_B, 0))
 
         ' Acts only on the tick the grab input goes from up to down. Holding the button does
         ' nothing more.

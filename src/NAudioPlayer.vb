@@ -64,7 +64,7 @@ Public Class NAudioPlayer
         If bWorking = False Then Return False
         ' This compares against the previous poll, so call it once per tick. A zero or unchanged
         ' position counts as no progress.
-        isPlaying = If(wfr.Position <> 0 AndAlso wfr.Position <> oldPos, True, False)
+        isPlaying = wfr.Position <> 0 AndAlso wfr.Position <> oldPos
         oldPos = wfr.Position
         If isPlaying = False Then
             ' It takes ten straight polls without progress, adding 10 each up to 100, before False
@@ -73,7 +73,7 @@ Public Class NAudioPlayer
         Else
             stoppedTime = 0
         End If
-        Return If(stoppedTime >= 100, False, True)
+        Return stoppedTime < 100
     End Function
 
 End Class

@@ -23,7 +23,7 @@ Public Class ObjectsHandler
             End If
         Catch : End Try
         ' Errors are swallowed, and the result only reports whether the anchor exists.
-        Return If(attachMaster Is Nothing, False, True)
+        Return attachMaster IsNot Nothing
     End Function
 
 #Region "Objects"
