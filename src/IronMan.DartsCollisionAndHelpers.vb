@@ -245,15 +245,15 @@ goodDirection:
 
         bJumpDown = Game.isGameKeyPressed(GameKey.Jump)
         ' Aim never counts as held while the character is ragdolled.
-        bAimDown = If((Not Player.Character.isRagdoll) AndAlso (Game.isGameKeyPressed(GameKey.Aim) OrElse XControl.isButtonDown(XControl.BUTTON_TRIGGER_LEFT, 0)), True, False)
+        bAimDown = (Not Player.Character.isRagdoll) AndAlso (Game.isGameKeyPressed(GameKey.Aim) OrElse XControl.isButtonDown(XControl.BUTTON_TRIGGER_LEFT, 0))
         bSprintDown = Game.isGameKeyPressed(GameKey.Sprint)
 
         bActionDown = Game.isGameKeyPressed(GameKey.Action)
-        bAttackDown = If(Game.isGameKeyPressed(GameKey.Attack) OrElse XControl.isButtonDown(XControl.BUTTON_TRIGGER_RIGHT, 0), True, False)
+        bAttackDown = Game.isGameKeyPressed(GameKey.Attack) OrElse XControl.isButtonDown(XControl.BUTTON_TRIGGER_RIGHT, 0)
         ' bAttackDown2 keeps the raw attack state. bAttackDown is then masked while a car is
         ' lifted or a pole grabbed.
         bAttackDown2 = bAttackDown
-        bAttackDown = If(bAttackDown AndAlso (Not Exists(liftedCar)) AndAlso (Not Exists(grabbedPole)), True, False)
+        bAttackDown = bAttackDown AndAlso (Not Exists(liftedCar)) AndAlso (Not Exists(grabbedPole))
 
         bSeekCoverDown = Game.isGameKeyPressed(GameKey.SeekCover)
 
@@ -263,7 +263,6 @@ goodDirection:
         bPhoneDown = Game.isGameKeyPressed(GameKey.Phone)
         bRadarZoomDown = Game.isGameKeyPressed(GameKey.RadarZoom)
         bReloadDown = Game.isGameKeyPressed(GameKey.Reload)
-        bSoundHornDown = Game.isGameKeyPressed(GameKey.SoundHorn)
         bSoundHornDown = Game.isGameKeyPressed(GameKey.SoundHorn)
 
         ' Because the stamp is refreshed on every tick aim is up, Now - timeNotAimDown gives how
