@@ -34,7 +34,7 @@ Partial Public Class IronMan
 
             If Not Player.Character.Animation.isPlaying(animSetLiftCars_loop, animLiftCar_Loop) Then
                 If flying Then
-                    securePlayAnim(Player.Character, animSetLiftCars_loop, animLiftCar_Loop, 8, CType(16, AnimationFlags))
+                    securePlayAnim(Player.Character, animSetLiftCars_loop, animLiftCar_Loop, 8, AnimationFlags.Unknown05)
                 Else
                     securePlayAnim(Player.Character, animSetLiftCars_loop, animLiftCar_Loop, 8, CType(1296, AnimationFlags))
                 End If
@@ -307,7 +307,7 @@ Partial Public Class IronMan
                         ' Thrown with two impulses, a small one on release and a stronger forward
                         ' one 200 ms into the throw animation.
                         liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
-                        securePlayAnim(Player.Character, animSetLiftCars_throw, animLiftCar_throw, 8, CType(1, AnimationFlags))
+                        securePlayAnim(Player.Character, animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
                         Wait(200)
                         liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction * 6)
                         liftedCar = Nothing
@@ -340,7 +340,7 @@ Partial Public Class IronMan
         Else
             targetPos = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * 100.0F
         End If
-        securePlayAnim(Player.Character, animSetThrow, animThrowLong, 8, CType(1, AnimationFlags))
+        securePlayAnim(Player.Character, animSetThrow, animThrowLong, 8, AnimationFlags.Unknown01)
         Wait(200)
         Native.Function.Call("detach_car", liftedCar)
         Native.Function.Call("set_car_collision", liftedCar, True)
@@ -414,7 +414,7 @@ Partial Public Class IronMan
         End If
         lampPoleAttackCounter += 1
         If lampPoleAttackCounter > 2 Then lampPoleAttackCounter = 0
-        securePlayAnim(ped, animSetBaseball, anim, 8, CType(1, AnimationFlags))
+        securePlayAnim(ped, animSetBaseball, anim, 8, AnimationFlags.Unknown01)
         Wait(250)
 
         Dim hitPos As Vector3 = ped.Position + ped.Direction * 2.0F

@@ -143,7 +143,7 @@ Partial Public Class IronMan
                 If flying = False Then
                     player.Character.Animation.Play(animSetPointArm, "", 1)
                 Else
-                    player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, CType(16, AnimationFlags))
+                    player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.Unknown05)
                 End If
             End If
         End If
@@ -193,7 +193,7 @@ skipAnimArmReset:
                     ' Shoulder weapons use the brake pose as an aiming stance unless the car-lift
                     ' loop is playing.
                     If playerArmor.shoulderCannon OrElse playerArmor.superCannon Then
-                        If player.Character.Animation.isPlaying(animSetLiftCars_loop, animLiftCar_Loop) = False AndAlso player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") = False Then player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 8, CType(16, AnimationFlags))
+                        If player.Character.Animation.isPlaying(animSetLiftCars_loop, animLiftCar_Loop) = False AndAlso player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") = False Then player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 8, AnimationFlags.Unknown05)
                     Else
                         If player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") Then player.Character.Animation.Play(animSetFlight, "", 8)
                     End If
