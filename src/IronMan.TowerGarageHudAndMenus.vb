@@ -164,7 +164,6 @@ Partial Public Class IronMan
                     End If
                 End If
             Next
-            Dim d1 = Now()
             Native.Function.Call("request_model", towerGarage_Car_model(index))
             createCar(carAux, towerGarage_Car_model(index), bestCreationPos, Vector3.Zero)
             If Exists(carAux) Then
