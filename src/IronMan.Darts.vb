@@ -41,7 +41,7 @@ Partial Public Class IronMan
                     Catch
                     End Try
                     For cTM = 0 To pedTargets.Count - 1
-                        If Exists(pedTargets(cTM)) AndAlso Exists(pedTargets(cTM)) AndAlso pedTargets(cTM).isAlive AndAlso pedTargets(cTM) <> Player.Character AndAlso pedTargets(cTM).isOnScreen Then
+                        If Exists(pedTargets(cTM)) AndAlso pedTargets(cTM).isAlive AndAlso pedTargets(cTM) <> Player.Character AndAlso pedTargets(cTM).isOnScreen Then
                             Dim targetLocked As Boolean = False
                             ' A ped already held by any dart is skipped, so each ped takes at most
                             ' one dart.
